@@ -1,0 +1,240 @@
+Imports System.Windows
+Imports System.Windows.Controls
+
+Partial Public Class CaseView
+    Inherits UserControl
+
+#Region "Letters Processing"
+    Private Sub GetCaseLetters(ByVal ejrointro2 As String, ByVal introRahandaz2 As String, ByVal _LetteringGender As String, ByVal _forwhom As String)
+
+        ' Every factory below captures these values. VB's & treats a Nothing string as empty, so a
+        ' missing caseData field leaves a gap in the text rather than throwing.
+        Dim _introText As String = ejrointro2
+
+        ' The case id reaches this letter through txtCaseId and PicName, not through the
+        ' constructor, which is given Nothing.
+        Dim _createLetterMother As Func(Of UserControl) =
+            Function()
+                Dim _letterMother As New LetterView(caseId:=Nothing)
+
+                _letterMother.txtCaseId.Text = _caseId.ToString
+                _letterMother.PicName = _caseId.ToString
+                _letterMother.LetterTemplate = "a5.doc"
+
+                _letterMother.cmbCorrespondent.Text = "مدیریت محترم آموزش و آزمون اتاق اصناف"
+                _letterMother.txtSubject.Text = "معرفی"
+                _letterMother.txtContent.Text =
+                        "احتراما بدینوسیله " & _introText & " " & caseData.FirstName & " " & caseData.LastName & " فرزند " &
+                        caseData.FatherName &
+                        " به شماره شناسنامه " & caseData.Ssn & " صادره از " & caseData.BirthPlace & " متولد " &
+                        caseData.BirthDate &
+                        " به کد ملی " & caseData.NationalId & " با شناسه صنفی " & caseData.Barcode &
+                        " جهت شرکت در آموزش و آزمون نظام صنفی به حضور معرفی می گردد." & vbNewLine &
+                        vbNewLine & "مدارک پیوستی : " & vbNewLine &
+                        "فیش واریزی به مبلغ 9000000 ریال به شماره حساب 1234567890123 بانک ملی " & vbNewLine &
+                        "زمان و مکان : " & vbNewLine &
+                        "روزهای شنبه تا سه شنبه از ساعت 13 خیابان نمونه ساختمان شماره 1"
+                Return _letterMother
+            End Function
+
+        Dim _createLetterHokm As Func(Of UserControl) =
+            Function()
+                Dim _letterHokm As New LetterView
+
+                _letterHokm.txtCaseId.Text = _caseId.ToString
+                _letterHokm.PicName = _caseId.ToString
+                _letterHokm.LetterTemplate = "a5.doc"
+
+                _letterHokm.cmbCorrespondent.Text = ""
+                _letterHokm.txtSubject.Text = "گواهی در دست اقدام"
+                ' No separator is placed between introRahandaz2 and _introText, or before
+                ' _LetteringGender. Any spacing has to come with those arguments.
+                _letterHokm.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & introRahandaz2 & _introText &
+                    " " &
+                    caseData.FirstName & " " & caseData.LastName & " به کد ملی " & caseData.NationalId & _LetteringGender &
+                    " متقاضی اخذ/تمدید پروانه کسب " & _forwhom & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
+                    "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
+                    " می باشند که درخواست ایشان در سامانه در دست اقدام می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد." &
+                    "شایان ذکر است مدت اعتبار این گواهی یک ماه می باشد."
+                Return _letterHokm
+            End Function
+
+        Dim _createLetterAsalat As Func(Of UserControl) =
+            Function()
+                Dim _letterAsalat As New LetterView
+
+                _letterAsalat.txtCaseId.Text = _caseId.ToString
+                _letterAsalat.PicName = _caseId.ToString
+                _letterAsalat.LetterTemplate = "a5.doc"
+
+                _letterAsalat.cmbCorrespondent.Text = ""
+                _letterAsalat.txtSubject.Text = "گواهی اصالت پروانه کسب"
+                _letterAsalat.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند اصالت پروانه کسب با شناسه صنفی " &
+                    caseData.Barcode & " تاریخ صدور " &
+                    caseData.IssueDate & " بنام " & introRahandaz2 & _introText & " " & caseData.FirstName & " " & caseData.LastName &
+                    " به کد ملی " & caseData.NationalId & _LetteringGender & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
+                    "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
+                    " مورد تایید این اتحادیه می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
+                Return _letterAsalat
+            End Function
+
+        Dim _createLetterEbtal As Func(Of UserControl) =
+            Function()
+                Dim _letterEbtal As New LetterView
+
+                _letterEbtal.txtCaseId.Text = _caseId.ToString
+                _letterEbtal.PicName = _caseId.ToString
+                _letterEbtal.LetterTemplate = "a5.doc"
+
+                _letterEbtal.cmbCorrespondent.Text = ""
+                _letterEbtal.txtSubject.Text = "گواهی ابطال پروانه کسب"
+                _letterEbtal.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند  پروانه کسب با شناسه صنفی " &
+                    caseData.Barcode & " تاریخ صدور " &
+                    caseData.IssueDate & " بنام " & introRahandaz2 & _introText & " " & caseData.FirstName & " " & caseData.LastName &
+                    " به کد ملی " & caseData.NationalId & _LetteringGender & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
+                    "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
+                    " بنا به درخواست صاحب پروانه ابطال و از این اتحادیه تسویه حساب گردید، " &
+                    "لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
+                Return _letterEbtal
+            End Function
+
+        Dim _createLetterejare As Func(Of UserControl) =
+            Function()
+                Dim _letterejare As New LetterView(caseId:=Nothing)
+
+                _letterejare.txtCaseId.Text = _caseId.ToString
+                _letterejare.PicName = _caseId.ToString
+                _letterejare.LetterTemplate = "ejare.doc"
+
+                _letterejare.cmbCorrespondent.Text = "دفاتر اسناد رسمی"
+                _letterejare.txtSubject.Text = "تعهد نامه اجاره نامه عادی"
+                _letterejare.txtContent.Text = "تعهد نامه اجاره نامه عادی " & _introText & " " & caseData.FirstName & " " & caseData.LastName
+                Return _letterejare
+            End Function
+
+        ' The list order is the order the letters reach LoadLetters, with the lease undertaking
+        ' first. Each factory runs right here, so every letter reads caseData and _caseId as they
+        ' are at this moment.
+        LoadLetters(New List(Of UserControl) From {_createLetterejare(), _createLetterMother(), _createLetterHokm(), _createLetterAsalat(), _createLetterEbtal()})
+    End Sub
+
+#End Region
+
+#Region "Payment Ledger Processing"
+
+    Private Sub SaveLedger(ByVal ledgerId As Integer?, ByVal caseId As Integer?, ByVal fullName As String, ByVal entryDate As String, ByVal description As String, ByVal debit As Integer, ByVal credit As Integer, ByVal userName As String)
+        ' Saving runs on a thread-pool task. _lastTask keeps only the most recent one, so a second
+        ' save started before the first ends replaces the reference.
+        _lastTask = Task.Run(
+            Sub()
+                Try
+                    Dim _ledgerDto As New LedgerDto With {
+                        .LedgerId = ledgerId,
+                        .CaseId = caseId,
+                        .FullName = fullName,
+                        .EntryDate = entryDate,
+                        .Description = description,
+                        .Debit = debit,
+                        .Credit = credit,
+                        .UserName = userName}
+                    ' CoreData.SaveLedger returns the debt balance after the save. It is stored in
+                    ' a field that the dispatcher callback reads later.
+                    _debtBalance = CoreData.SaveLedger(_ledgerDto)
+
+                    ' WPF controls may only be touched on the UI thread, so all form updates are
+                    ' posted through the Dispatcher.
+                    Me.Dispatcher.BeginInvoke(
+                        New Action(
+                            Sub()
+                                ' The inputs are cleared only after a successful save, so a failed
+                                ' save leaves them filled for another try.
+                                _LedgerId = Nothing
+                                cmbDescription.Text = ""
+                                txtamount.Text = ""
+                                ' N0 gives a rounded, digit-grouped number in the current culture,
+                                ' for example 9000000 shows as "9,000,000".
+                                txtDebtBalance.Text = _debtBalance.ToString("N0")
+                                Lorlavo.MainModel.ShowDoneDialog()
+                                Overlay.Visibility = Windows.Visibility.Hidden
+                                LoadCaseLedger(_caseId)
+                                updateStatus()
+                            End Sub))
+                Catch ex As Exception
+                    Me.Dispatcher.BeginInvoke(
+                        New Action(
+                            Sub()
+                                MessageBox.Show(
+                                    "عملیات ذخیره سازی اطلاعات با شکست مواجه شد" & vbCrLf &
+                                    ex.Message, "خطا", MessageBoxButton.OK, MessageBoxImage.Hand)
+                            End Sub))
+                End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' This mirrors SaveLedger. It runs in the background and updates the UI through the
+    ''' Dispatcher.
+    ''' </summary>
+    Private Sub DeleteLedger(ByVal ledgerId As Integer)
+        _lastTask = Task.Run(
+            Sub()
+                Try
+                    ' The delete returns the new balance the same way SaveLedger does. The UI
+                    ' steps that follow are the same as for a save, except that the entry date is
+                    ' also cleared.
+                    _debtBalance = CoreData.DeleteLedger(ledgerId)
+
+                    Me.Dispatcher.BeginInvoke(
+                        New Action(
+                            Sub()
+                                _LedgerId = Nothing
+                                txtEntryDate.Text = ""
+                                cmbDescription.Text = ""
+                                txtamount.Text = ""
+                                txtDebtBalance.Text = _debtBalance.ToString("N0")
+                                Overlay.Visibility = Windows.Visibility.Hidden
+
+                                LoadCaseLedger(_caseId)
+                                updateStatus()
+
+                            End Sub))
+                Catch ex As Exception
+                    Me.Dispatcher.BeginInvoke(
+                        New Action(
+                            Sub()
+                                MessageBox.Show(
+                                    "عملیات حذف اطلاعات با شکست مواجه شد" & vbCrLf &
+                                    ex.Message, "خطا", MessageBoxButton.OK, MessageBoxImage.Hand)
+                            End Sub))
+                End Try
+            End Sub)
+    End Sub
+
+#End Region
+
+#Region "Person Processing"
+
+    Private Sub ShowLetterView(ByVal letterCaseId As Integer)
+        Lorlavo.MainModel.ShowCustomDialog(Function() New LetterView(letterCaseId))
+    End Sub
+
+    Private Sub ShowPersonView(ByVal person As PersonDto)
+        ' person is dereferenced inside the factory, so a Nothing person fails when
+        ' ShowCustomDialog builds the view, not when this method is called.
+        Lorlavo.MainModel.ShowCustomDialog(Function() New PersonView(person.CaseId, person.PersonId, person.RoleType))
+    End Sub
+
+    Private Sub ShowReportView(px As System.Windows.Documents.FlowDocument)
+        ' MainModel.Report is assigned before the dialog is created, so it already holds this
+        ' document when the view is built.
+        MainModel.Report = px
+        Lorlavo.MainModel.ShowCustomDialog(Function() New ReportView(px))
+    End Sub
+
+#End Region
+
+
+End Class
