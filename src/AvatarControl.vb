@@ -75,7 +75,7 @@ Public Class AvatarControl
         Dim fileName As String = _getFileName()
         If String.IsNullOrEmpty(fileName) Then Exit Sub
         ' run in a thread
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Try
                                                        Dim data As Byte() = CoreData.GetImage(_folder & "\" & fileName & ".jpg", 0, 0, 75L)
                                                        ' Assigned on the pool thread, before the picture is
@@ -203,7 +203,7 @@ Public Class AvatarControl
         If bytes Is Nothing OrElse bytes.Length = 0 Then Exit Sub
         ' The file name is captured before queueing, so a record change during the save does not
         ' redirect it.
-        Threading.ThreadPool.QueueUserWorkItem(Sub()
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Try
                                                        CoreData.SaveFile(_folder, fileName & ".jpg", bytes, True)
                                                    Catch ex As Exception

@@ -44,7 +44,7 @@ Partial Public Class CaseView
             ' reads the dialog.
             Dim madrekImagePath = fileDialog.FileName
 
-            Threading.ThreadPool.QueueUserWorkItem(
+            System.Threading.ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
                     Dim b As Byte() = IO.File.ReadAllBytes(madrekImagePath)
@@ -102,7 +102,7 @@ Partial Public Class CaseView
     ''' </summary>
     Private Sub LoadCaseLedger(ByVal caseId As Integer)
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim ledgers = CoreData.GetCaseLedger(caseId)
@@ -133,7 +133,7 @@ Partial Public Class CaseView
 
     Private Sub LoadCaseLetters(ByVal caseId As Integer)
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim letters = CoreData.GetCaseLetters(caseId)
@@ -164,7 +164,7 @@ Partial Public Class CaseView
 
     Private Sub LoadCasePersons(ByVal caseId As Integer)
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim persons = CoreData.GetCasePersons(caseId)
@@ -209,7 +209,7 @@ Partial Public Class CaseView
         _jobsLoading = True
         _currentJobValue = selectedValue
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim jobsList = CoreData.GetCaseJobs(_currentPageNo).ToList

@@ -171,7 +171,7 @@ Partial Public Class MainWindow
 
             ' wait 2 second before retry
             If i < maxTry Then
-                Threading.Thread.Sleep(2000)
+                System.Threading.Thread.Sleep(2000)
             End If
         Next
 
