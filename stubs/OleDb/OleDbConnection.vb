@@ -25,10 +25,6 @@ Namespace Global.System.Data.OleDb
             Inner.Open()
         End Sub
 
-        Public Sub Close()
-            Inner.Close()
-        End Sub
-
         Public Sub Dispose() Implements IDisposable.Dispose
             Inner.Dispose()
         End Sub
