@@ -5,15 +5,15 @@ Imports Mono.Data.Sqlite
 
 Namespace Global.System.Data.OleDb
 
+    ''' <summary>
+    ''' Register runs once, before the first connection is made; every SQLite connection opened
+    ''' afterwards knows the functions below.
+    ''' </summary>
     Friend Class JetFunctions
-        Private Shared _registered As Boolean
-
         Friend Shared Sub Register()
-            If _registered Then Return
             For Each t In {GetType(JetLeft), GetType(JetLen), GetType(JetVal), GetType(JetIsNull), GetType(JetIsNumeric)}
                 SqliteFunction.RegisterFunction(t)
             Next
-            _registered = True
         End Sub
     End Class
 

@@ -15,13 +15,16 @@ Namespace Global.System.Data.OleDb
 
         Friend Inner As SqliteConnection
 
+        Shared Sub New()
+            JetFunctions.Register()
+        End Sub
+
         Public Sub New(connectionString As String)
             Dim b As New DbConnectionStringBuilder With {.ConnectionString = connectionString}
             Inner = New SqliteConnection("Data Source=" & CStr(b("Data Source")) & ";FailIfMissing=True")
         End Sub
 
         Public Sub Open()
-            JetFunctions.Register()
             Inner.Open()
         End Sub
 
