@@ -196,14 +196,14 @@ Public Class LoginView : Inherits UserControl
                 Try : AppConfig.AppMode = [Enum].Parse(GetType(ApplicationMode), mode, True)
                 Catch : AppConfig.AppMode = ApplicationMode.Local : End Try
 
-                If AppConfig.AppMode = ApplicationMode.Local Then
+                AppConfig.TcpHost = If(result.ContainsKey("tcphost"), result("tcphost").ToString, "127.0.0.1")
+                AppConfig.TcpPort = If(result.ContainsKey("tcpport"), Convert.ToInt32(result("tcpport")), 9000)
+
+                If AppConfig.AppMode = ApplicationMode.Server Then
                     Application.Server.StartServer()
                 Else
                     Application.Server.StopServer()
                 End If
-
-                AppConfig.TcpHost = If(result.ContainsKey("tcphost"), result("tcphost").ToString, "127.0.0.1")
-                AppConfig.TcpPort = If(result.ContainsKey("tcpport"), Convert.ToInt32(result("tcpport")), 9000)
 
                 'store loged in user in local db
                 ThreadPool.QueueUserWorkItem(Sub()

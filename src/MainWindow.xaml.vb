@@ -9,6 +9,10 @@ Partial Public Class MainWindow
     Private _updatingServerToggle As Boolean = False
     Private normalBounds As Rect
     Private isMaximized As Boolean = False
+    ''' <summary>
+    ''' ShellView's tab-close and window glyphs bind to ColorSet.MetroDark of their Window.
+    ''' </summary>
+    Public ReadOnly Property ColorSet As Object = New With {.MetroDark = Brushes.Gray}
     Public Sub New()
         Logger.Trace("MainWindow Initializing")
         InitializeComponent()

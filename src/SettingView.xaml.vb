@@ -76,8 +76,7 @@ Public Class SettingView
     End Sub
 
     ''' <summary>
-    ''' Sends a LICENSE_STATS request over TCP and shows the raw Data, then the "valid" column of
-    ''' the first row.
+    ''' Sends a LICENSE_STATS request over TCP and shows Data as JSON, then its "valid" count.
     ''' </summary>
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
         Try
@@ -92,9 +91,10 @@ Public Class SettingView
             End If
 
             If response.Success Then
-                MessageBox.Show(response.Data.ToString(), "خطا", MessageBoxButton.OK, MessageBoxImage.Information)
+                Dim dataJson = Json.Serialize(response.Data)
+                MessageBox.Show(dataJson, "خطا", MessageBoxButton.OK, MessageBoxImage.Information)
 
-                Dim table = Json.JsonToDataTable(response.Data.ToString())
+                Dim table = Json.JsonToDataTable("[" & dataJson & "]")
 
                 ' A table with no rows, or without a "valid" column, throws here and goes to the
                 ' catch.

@@ -94,11 +94,11 @@ Public Class ShellView
             If tab Is Nothing Then Return
 
             ' The selection moves before removal. For example, closing the selected tab at index 3
-            ' selects index 2.
+            ' selects index 2, and closing the selected first tab selects index 1.
             If SelectedTab Is tab Then
                 Dim idx As Integer = Tabs.IndexOf(tab)
                 If Tabs.Count > 1 Then
-                    SelectedTab = Tabs(Math.Max(0, idx - 1))
+                    SelectedTab = Tabs(If(idx > 0, idx - 1, 1))
                 Else
                     SelectedTab = Nothing
                 End If
@@ -124,7 +124,7 @@ Public Class ShellView
             If SelectedTab Is tab Then
                 Dim idx As Integer = Tabs.IndexOf(tab)
                 If Tabs.Count > 1 Then
-                    SelectedTab = Tabs(Math.Max(0, idx - 1))
+                    SelectedTab = Tabs(If(idx > 0, idx - 1, 1))
                 Else
                     SelectedTab = Nothing
                 End If
