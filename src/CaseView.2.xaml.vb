@@ -20,7 +20,7 @@ Partial Public Class CaseView
         End If
 
         ' Letters are blocked only while the debt toggle is on and the balance is positive.
-        If TglDebit.IsChecked AndAlso caseData.DebtBalance > 0 Then
+        If TglDebit.IsChecked AndAlso _debtBalance > 0 Then
             MessageBox.Show("توجه...! این  پرونده دارای بدهی تسویه نشده است" & vbCrLf & "قبل از تسویه بدهی امکان صدور نامه وجود ندارد", "",
                         MessageBoxButton.OK, MessageBoxImage.Warning)
             Return
@@ -78,6 +78,11 @@ Partial Public Class CaseView
             partnerText = sb.ToString()
         End If
 
+        ' The texts above feed the templates: LetterContentBuilder takes them as title, suffix after
+        ' the national id, licence type and grade; GetCaseLetters as its four intro arguments.
+        Dim letterTexts As New LetterContentBuilder(Nothing) With {.Owner = Me, .PersonTitle = companyText & gender, .NationalIdSuffix = partnerText, .LicenseTitle = licenseType, .GuildDegree = grade}
+        Dim caseLetters = GetCaseLetters(gender, companyText, partnerText, licenseType)
+
         ' The cases must match the combo's SelectedValue strings exactly. An unmatched value opens
         ' nothing.
         Select Case cmbLetterTemp.SelectedValue.ToString
@@ -86,56 +91,56 @@ Partial Public Class CaseView
                    Function()
                        ' The lambda reads the _caseId field when it runs, not a copy taken at
                        ' click time.
-                       Return New Letter_Tagaza(_caseId.Value, companyText, partnerText)
+                       Return (New LetterContentBuilder(letterTexts) With {.Owner = Me, .NationalIdSuffix = partnerText & " "}).PersianLetterContent()
                    End Function,
                    "Letter_Tagaza_" & _caseId)
 
             Case "Behdasht"
                 ShellView.RequestOpenTab("استعلام بهداشت",
                     Function()
-                        Return New Letter_Behdasht(_caseId.Value, companyText, partnerText)
+                        Return letterTexts.HealthLetterContent()
                     End Function,
                     "Letter_Behdasht_" & _caseId)
 
             Case "AzmonFani"
                 ShellView.RequestOpenTab("آزمون فنی",
                     Function()
-                        Return New Letter_AzmonFani(_caseId.Value, gender)
+                        Return (New LetterContentBuilder(letterTexts) With {.Owner = Me, .PersonTitle = gender}).TechnicalEducationLetterContent()
                     End Function,
                     "Letter_AzmonFani_" & _caseId)
 
             Case "AhkamTejarat"
                 ShellView.RequestOpenTab("احکام تجارت",
                     Function()
-                        Return New Letter_AhkamTejarat(_caseId.Value, licenseType)
+                        Return caseLetters("AhkamTejarat").Invoke()
                     End Function,
                     "Letter_AhkamTejarat_" & _caseId)
 
             Case "Egdam"
                 ShellView.RequestOpenTab("گواهی اقدام",
                     Function()
-                        Return New Letter_Egdam(_caseId.Value)
+                        Return caseLetters("Egdam").Invoke()
                     End Function,
                     "Letter_Egdam_" & _caseId)
 
             Case "Esalat"
                 ShellView.RequestOpenTab("گواهی اصالت",
                  Function()
-                     Return New Letter_Esalat(_caseId.Value)
+                     Return caseLetters("Esalat").Invoke()
                  End Function,
                  "Letter_Esalat_" & _caseId)
 
             Case "Canceled"
                 ShellView.RequestOpenTab("گواهی ابطال",
                  Function()
-                     Return New Letter_Canceled(_caseId.Value)
+                     Return caseLetters("Canceled").Invoke()
                  End Function,
                  "Letter_Canceled_" & _caseId)
 
             Case "EjarehNameh"
                 ShellView.RequestOpenTab("تعهد اجاره نامه",
                  Function()
-                     Return New EjarehNameh(_caseId.Value, companyText)
+                     Return GetCaseLetters(companyText & gender, companyText, partnerText, licenseType)("EjarehNameh").Invoke()
                  End Function,
                  "Letter_Ejare_" & _caseId)
 
@@ -216,17 +221,7 @@ Partial Public Class CaseView
 
         ' Fire-and-forget: the handler returns before the insert finishes, and nothing here waits
         ' for its result.
-        ThreadPool.QueueUserWorkItem(Sub()
-                                         CaseService.InsertCaseLedger(entryDate,
-                                                                      description,
-                                                                      credit,
-                                                                      debit,
-                                                                      ledgerType,
-                                                                      fullName,
-                                                                      ledgerId,
-                                                                      caseId,
-                                                                      updatedBy)
-                                     End Sub)
+        SaveLedger(ledgerId, caseId, fullName, entryDate, description, debit, credit, updatedBy)
 
 
 
@@ -245,9 +240,7 @@ Partial Public Class CaseView
             Exit Sub
         End If
 
-        ThreadPool.QueueUserWorkItem(Sub()
-                                         CaseService.DeleteCaseLedger(ledgerId)
-                                     End Sub)
+        DeleteLedger(ledgerId)
 
     End Sub
 
@@ -516,11 +509,7 @@ Handles txtBirthDate.TextChanged, txtActionDate.TextChanged, txtIssueDate.TextCh
             If Not LetterSelected.LetterId.HasValue Then Exit Sub
             Dim letterId As Integer = LetterSelected.LetterId.Value
 
-            ShellView.RequestOpenTab("نامه :" & letterId.ToString(),
-            Function()
-                Return New Letter_View(letterId)
-            End Function,
-            "Letter_" & letterId)
+            ShowLetterView(letterId)
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "خطا", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -573,10 +562,7 @@ Handles txtBirthDate.TextChanged, txtActionDate.TextChanged, txtIssueDate.TextCh
             Dim personSelected = CType(lstCasePersons.SelectedItem, PersonDto)
             If Not personSelected.PersonId.HasValue Then Exit Sub
 
-            ShellView.RequestOpenTab("اشخاص مرتبط :" & personSelected.CaseId.ToString(),
-            Function()
-                Return New PersonView(personSelected.CaseId, personSelected.PersonId)
-            End Function, "person_" & personSelected.CaseId.ToString() & "_" & personSelected.PersonId.ToString())
+            ShowPersonView(personSelected)
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "خطا", MessageBoxButton.OK, MessageBoxImage.Error)

@@ -88,7 +88,6 @@ Partial Public Class CaseView
     End Sub
 
     Private Sub btnPrintLedger_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnPrintLedger.Click
-        Dim holder As New bl
         Dim statementDto = New StatementDto With {.FullName = caseData.FirstName & " " & caseData.LastName,
                                                   .WorkAddress = caseData.WorkAddress,
                                                   .WorkAddressNo = caseData.WorkAddressNo,
@@ -97,14 +96,10 @@ Partial Public Class CaseView
                                                   .StatementDate = ServerClock.TodayShamsi,
                                                   .UnionTitle = AppSession.UnionTitle,
                                                   .UnionAddress = AppSession.UnionAddress,
-                                                  .DebtBalance = caseData.DebtBalance,
+                                                  .DebtBalance = _debtBalance,
                                                   .FooterMessage = AppConfig.StatementFooterText,
                                                   .Ledger = CoreData.GetCaseLedger(_caseId.Value)}
-        ' The report is stored on holder before its py method is handed to the tab.
-        holder.px = StatementReport.Create(statementDto)
-        ' The tab title and key both carry the case ID, so each case gets its own statement tab
-        ' key.
-        ShellView.RequestOpenTab(" صورتحساب" & _caseId, AddressOf holder.py, "report1_" & _caseId)
+        ShowReportView(StatementReport.Create(statementDto))
     End Sub
 
 End Class

@@ -187,12 +187,23 @@ Partial Public Class CaseView
 
 	'Add file from disk
 	Private Sub RequestAddCaseFile()
-		AddCaseFile()
+		Upload_Click(Me, New RoutedEventArgs())
 	End Sub
 
 	'Add file from scanner
 	Private Sub RequestScanCaseFile()
 		ScanCaseFile()
+	End Sub
+
+	'Add the upload tile after the gallery; its file and scan halves call the two requests above
+	Private Sub AddUploadButton()
+		_uploadButton = LetterView.CreateUploadTile(AddressOf RequestAddCaseFile, AddressOf RequestScanCaseFile)
+		wrapGallery.Children.Add(_uploadButton)
+	End Sub
+
+	'Scan a page into "madarek" under the case id, then reload the gallery
+	Private Sub ScanCaseFile()
+		LetterView.ScanFile(Me, "madarek", _caseId, AddressOf RefreshCaseFiles)
 	End Sub
 
 	'Reload case files

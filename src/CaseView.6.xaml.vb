@@ -5,7 +5,7 @@ Partial Public Class CaseView
     Inherits UserControl
 
 #Region "Letters Processing"
-    Private Sub GetCaseLetters(ByVal ejrointro2 As String, ByVal introRahandaz2 As String, ByVal _LetteringGender As String, ByVal _forwhom As String)
+    Private Function GetCaseLetters(ByVal ejrointro2 As String, ByVal introRahandaz2 As String, ByVal _LetteringGender As String, ByVal _forwhom As String) As Dictionary(Of String, Func(Of UserControl))
 
         ' Every factory below captures these values. VB's & treats a Nothing string as empty, so a
         ' missing caseData field leaves a gap in the text rather than throwing.
@@ -15,7 +15,7 @@ Partial Public Class CaseView
         ' constructor, which is given Nothing.
         Dim _createLetterMother As Func(Of UserControl) =
             Function()
-                Dim _letterMother As New LetterView(caseId:=Nothing)
+                Dim _letterMother As New LetterView(Nothing)
 
                 _letterMother.txtCaseId.Text = _caseId.ToString
                 _letterMother.PicName = _caseId.ToString
@@ -103,7 +103,7 @@ Partial Public Class CaseView
 
         Dim _createLetterejare As Func(Of UserControl) =
             Function()
-                Dim _letterejare As New LetterView(caseId:=Nothing)
+                Dim _letterejare As New LetterView(Nothing)
 
                 _letterejare.txtCaseId.Text = _caseId.ToString
                 _letterejare.PicName = _caseId.ToString
@@ -115,11 +115,10 @@ Partial Public Class CaseView
                 Return _letterejare
             End Function
 
-        ' The list order is the order the letters reach LoadLetters, with the lease undertaking
-        ' first. Each factory runs right here, so every letter reads caseData and _caseId as they
-        ' are at this moment.
-        LoadLetters(New List(Of UserControl) From {_createLetterejare(), _createLetterMother(), _createLetterHokm(), _createLetterAsalat(), _createLetterEbtal()})
-    End Sub
+        ' Keyed by cmbLetterTemp's values. A factory runs when its tab is opened, so the letter
+        ' reads caseData and _caseId as they are at that moment.
+        Return New Dictionary(Of String, Func(Of UserControl)) From {{"EjarehNameh", _createLetterejare}, {"AhkamTejarat", _createLetterMother}, {"Egdam", _createLetterHokm}, {"Esalat", _createLetterAsalat}, {"Canceled", _createLetterEbtal}}
+    End Function
 
 #End Region
 
@@ -157,7 +156,7 @@ Partial Public Class CaseView
                                 ' N0 gives a rounded, digit-grouped number in the current culture,
                                 ' for example 9000000 shows as "9,000,000".
                                 txtDebtBalance.Text = _debtBalance.ToString("N0")
-                                Lorlavo.MainModel.ShowDoneDialog()
+                                MessageBox.Show("عملیات ذخیره سازی اطلاعات با موفقیت انجام شد", "", MessageBoxButton.OK, MessageBoxImage.Information)
                                 Overlay.Visibility = Windows.Visibility.Hidden
                                 LoadCaseLedger(_caseId)
                                 updateStatus()
@@ -218,20 +217,24 @@ Partial Public Class CaseView
 #Region "Person Processing"
 
     Private Sub ShowLetterView(ByVal letterCaseId As Integer)
-        Lorlavo.MainModel.ShowCustomDialog(Function() New LetterView(letterCaseId))
+        ShellView.RequestOpenTab("نامه :" & letterCaseId.ToString(), Function() New LetterView(letterCaseId), "Letter_" & letterCaseId)
     End Sub
 
+    ''' <summary>
+    ''' The role picks the person's table in PersonView. The tab key is the one PersonView closes
+    ''' after a delete.
+    ''' </summary>
     Private Sub ShowPersonView(ByVal person As PersonDto)
-        ' person is dereferenced inside the factory, so a Nothing person fails when
-        ' ShowCustomDialog builds the view, not when this method is called.
-        Lorlavo.MainModel.ShowCustomDialog(Function() New PersonView(person.CaseId, person.PersonId, person.RoleType))
+        ShellView.RequestOpenTab("اشخاص مرتبط :" & person.CaseId.ToString(),
+                                 Function() New PersonView(person.CaseId, person.PersonId, person.RoleType),
+                                 "person_" & person.CaseId.ToString() & "_" & person.PersonId.ToString())
     End Sub
 
+    ''' <summary>
+    ''' The tab title and key both carry the case ID, so each case gets its own statement tab.
+    ''' </summary>
     Private Sub ShowReportView(px As System.Windows.Documents.FlowDocument)
-        ' MainModel.Report is assigned before the dialog is created, so it already holds this
-        ' document when the view is built.
-        MainModel.Report = px
-        Lorlavo.MainModel.ShowCustomDialog(Function() New ReportView(px))
+        ShellView.RequestOpenTab(" صورتحساب" & _caseId, Function() New ReportView(px), "report1_" & _caseId)
     End Sub
 
 #End Region

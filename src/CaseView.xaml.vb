@@ -7,7 +7,6 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Shapes
 
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class CaseView
     Inherits System.Windows.Controls.UserControl
 
@@ -27,133 +26,152 @@ Partial Public Class CaseView
     Private _LedgerId As Integer?
     Private caseData As CaseDto
     Private Avatar As AvatarControl
+    Private _lastTask As Task
 #End Region
 
-    Friend WithEvents pnlActions As System.Windows.Controls.WrapPanel
-    Friend WithEvents pnlInfoCards As System.Windows.Controls.WrapPanel
-    Friend WithEvents imgAvatar As System.Windows.Shapes.Ellipse
-    Friend WithEvents btnAvartarMenu As System.Windows.Controls.Button
-    Friend WithEvents txtFullName As System.Windows.Controls.TextBlock
-    Friend WithEvents TabControlMain As System.Windows.Controls.TabControl
-    Friend WithEvents cmbGender As System.Windows.Controls.ComboBox
-    Friend WithEvents txtFirstName As System.Windows.Controls.TextBox
-    Friend WithEvents txtLastName As System.Windows.Controls.TextBox
-    Friend WithEvents txtFatherName As System.Windows.Controls.TextBox
-    Friend WithEvents txtNationalId As System.Windows.Controls.TextBox
-    Friend WithEvents txtBirthDate As System.Windows.Controls.TextBox
-    Friend WithEvents txtBirthPlace As System.Windows.Controls.TextBox
-    Friend WithEvents txtMobile As System.Windows.Controls.TextBox
-    Friend WithEvents txtWorkPhone As System.Windows.Controls.TextBox
-    Friend WithEvents txtHomePhone As System.Windows.Controls.TextBox
-    Friend WithEvents txtSsn As System.Windows.Controls.TextBox
-    Friend WithEvents txtSerial1 As System.Windows.Controls.TextBox
-    Friend WithEvents txtSerial2 As System.Windows.Controls.TextBox
-    Friend WithEvents cmbSerial3 As System.Windows.Controls.ComboBox
-    Friend WithEvents txtCardSerial As System.Windows.Controls.TextBox
-    Friend WithEvents cmbMilitaryStatus As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbMaritalStatus As System.Windows.Controls.ComboBox
-    Friend WithEvents txtMaritalCount As System.Windows.Controls.TextBox
-    Friend WithEvents cmbEducation As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbInsurance As System.Windows.Controls.ComboBox
-    Friend WithEvents txtInsuranceCode As System.Windows.Controls.TextBox
-    Friend WithEvents cmbOwnershipr As System.Windows.Controls.ComboBox
-    Friend WithEvents txtWorkAddress As System.Windows.Controls.TextBox
-    Friend WithEvents txtWorkAddressNo As System.Windows.Controls.TextBox
-    Friend WithEvents txtPostalCode As System.Windows.Controls.TextBox
-    Friend WithEvents txtBrandName As System.Windows.Controls.TextBox
-    Friend WithEvents txtSabtNo As System.Windows.Controls.TextBox
-    Friend WithEvents txtArea As System.Windows.Controls.TextBox
-    Friend WithEvents cmbHoliday As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbHouseStatus As System.Windows.Controls.ComboBox
-    Friend WithEvents txtHomeAddress As System.Windows.Controls.TextBox
-    Friend WithEvents txtHomeAddressNo As System.Windows.Controls.TextBox
-    Friend WithEvents cmbStatus As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbJobName As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbLicenseType As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbGrade As System.Windows.Controls.ComboBox
-    Friend WithEvents txtBarcode As System.Windows.Controls.TextBox
-    Friend WithEvents txtZoneId As System.Windows.Controls.TextBox
-    Friend WithEvents cmbValidity As System.Windows.Controls.ComboBox
-    Friend WithEvents txtActionDate As System.Windows.Controls.TextBox
-    Friend WithEvents txtIssueDate As System.Windows.Controls.TextBox
-    Friend WithEvents txtExpiryDate As System.Windows.Controls.TextBox
-    Friend WithEvents cmbLegalType As System.Windows.Controls.ComboBox
-    Friend WithEvents txtCompanyName As System.Windows.Controls.TextBox
-    Friend WithEvents txtCompanyId As System.Windows.Controls.TextBox
-    Friend WithEvents cmbPlateType As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbSubsidyType As System.Windows.Controls.ComboBox
-    Friend WithEvents cmbFuelType As System.Windows.Controls.ComboBox
-    Friend WithEvents txtModel As System.Windows.Controls.TextBox
-    Friend WithEvents txtTip As System.Windows.Controls.TextBox
-    Friend WithEvents txtVin As System.Windows.Controls.TextBox
-    Friend WithEvents txtMotor As System.Windows.Controls.TextBox
-    Friend WithEvents txtShasi As System.Windows.Controls.TextBox
-    Friend WithEvents txtSerial As System.Windows.Controls.TextBox
-    Friend WithEvents wrapGallery As System.Windows.Controls.WrapPanel
-    Friend WithEvents TglDebit As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents cmbLetterTemp As System.Windows.Controls.ComboBox
-    Friend WithEvents btnAddLetter As System.Windows.Controls.Button
-    Friend WithEvents lstCaseLetters As System.Windows.Controls.ListBox
-    Friend WithEvents txtEmptyLetter As System.Windows.Controls.TextBlock
-    Friend WithEvents btnAddLedger As System.Windows.Controls.Button
-    Friend WithEvents btnPrintLedger As System.Windows.Controls.Button
-    Friend WithEvents lstCaseLedger As System.Windows.Controls.ListBox
-    Friend WithEvents txtEmptyLedger As System.Windows.Controls.TextBlock
-    Friend WithEvents txtDebtBalance As System.Windows.Controls.TextBox
-    Friend WithEvents btnAddPerson As System.Windows.Controls.Button
-    Friend WithEvents lstCasePersons As System.Windows.Controls.ListBox
-    Friend WithEvents txtEmptypersons As System.Windows.Controls.TextBlock
-    Friend WithEvents txtNote As System.Windows.Controls.TextBox
-    Friend WithEvents Overlay As System.Windows.Controls.Grid
-    Friend WithEvents cmbLedgerType As System.Windows.Controls.ComboBox
-    Friend WithEvents txtEntryDate As System.Windows.Controls.TextBox
-    Friend WithEvents cmbDescription As System.Windows.Controls.ComboBox
-    Friend WithEvents txtamount As System.Windows.Controls.TextBox
-    Friend WithEvents btnSaveLedger As System.Windows.Controls.Button
-    Friend WithEvents btnDeleteLedger As System.Windows.Controls.Button
-    Friend WithEvents btnSave As System.Windows.Controls.Button
-    Friend WithEvents btnAction As System.Windows.Controls.Button
-    Friend WithEvents btnIssue As System.Windows.Controls.Button
-    Friend WithEvents btnCancelled As System.Windows.Controls.Button
-    Friend WithEvents btnDelete As System.Windows.Controls.Button
+    ''' <summary>
+    ''' With a case id the case is loaded in the background; without one the form is a new case,
+    ''' which takes its id from the first save.
+    ''' </summary>
+    Public Sub New(Optional caseId As Integer? = Nothing)
+        InitializeComponent()
 
-    Private Sub LoadCase(caseId As Integer)
-        ' The case is fetched on a pool thread so the screen stays responsive. caseData is written
-        ' here, before BeginInvoke queues the UI work that follows.
+        cmbGender.ItemsSource = ComboSources.GetGender
+        cmbSerial3.ItemsSource = ComboSources.GetSerial3
+        cmbMilitaryStatus.ItemsSource = ComboSources.GetMilitaryStatus
+        cmbMaritalStatus.ItemsSource = ComboSources.GetMaritalStatus
+        cmbEducation.ItemsSource = ComboSources.GetEducation
+        cmbInsurance.ItemsSource = ComboSources.GetInsurance
+        cmbOwnershipr.ItemsSource = ComboSources.GetOwnershipr
+        cmbHoliday.ItemsSource = ComboSources.GetHoliday
+        cmbHouseStatus.ItemsSource = ComboSources.GetHouseStatus
+        cmbStatus.ItemsSource = ComboSources.GetStatus
+        cmbLicenseType.ItemsSource = ComboSources.GetLicenseType
+        cmbGrade.ItemsSource = ComboSources.GetGrade
+        cmbValidity.ItemsSource = ComboSources.GetValidity
+        cmbLegalType.ItemsSource = ComboSources.GetLegalType
+        cmbPlateType.ItemsSource = ComboSources.GetPlateType
+        cmbSubsidyType.ItemsSource = ComboSources.GetSubsidyType
+        cmbFuelType.ItemsSource = ComboSources.GetFuelType
+        cmbLetterTemp.ItemsSource = ComboSources.GetLetterTemp
+        cmbLedgerType.ItemsSource = ComboSources.GetLedgerType
+        cmbDescription.ItemsSource = ComboSources.GetDescription
+
+        ' The custom-field boxes show their Tag as caption; ChangeCaption renames them.
+        txtModel.Tag = AppConfig.CustomField1
+        txtTip.Tag = AppConfig.CustomField2
+        txtVin.Tag = AppConfig.CustomField3
+        txtMotor.Tag = AppConfig.CustomField4
+        txtShasi.Tag = AppConfig.CustomField5
+        txtSerial.Tag = AppConfig.CustomField6
+
+        _lockObj = New Object
+        ' The photo is pics\<case id>.jpg, the name LetterView's PicName reads. The id is read on
+        ' every action, so a new case gets its photo menu after the first save.
+        Avatar = New AvatarControl(imgAvatar, "pics", Function() _caseId.ToString())
+
+        If caseId.HasValue Then
+            _caseId = caseId
+            _currentCaseId = caseId.Value
+            LoadCaseInBackground(caseId.Value)
+            Avatar.Load()
+        End If
+    End Sub
+
+    Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs) Handles btnSave.Click
+        SaveCase()
+    End Sub
+
+    Private Sub btnAvartarMenu_Click(sender As Object, e As RoutedEventArgs) Handles btnAvartarMenu.Click
+        Avatar.ShowMenu()
+    End Sub
+
+    ''' <summary>
+    ''' Builds the case from the form, the reverse of LoadCaseInBackground, and saves it on a pool
+    ''' thread. pnlActions stays disabled until onSaveCompleted or onSaveFailed. A successful save
+    ''' becomes caseData, so letters and the ledger use what was saved.
+    ''' </summary>
+    Private Sub SaveCase()
+        pnlActions.IsEnabled = False
+        Dim data As New CaseDto With {
+            .CaseId = _caseId,
+            .Gender = cmbGender.SelectedValue,
+            .FirstName = txtFirstName.Text,
+            .LastName = txtLastName.Text,
+            .FatherName = txtFatherName.Text,
+            .NationalId = txtNationalId.Text,
+            .BirthDate = txtBirthDate.Text,
+            .BirthPlace = txtBirthPlace.Text,
+            .Mobile = txtMobile.Text,
+            .WorkPhone = txtWorkPhone.Text,
+            .HomePhone = txtHomePhone.Text,
+            .Ssn = txtSsn.Text,
+            .Serial1 = txtSerial1.Text,
+            .Serial2 = txtSerial2.Text,
+            .Serial3 = cmbSerial3.SelectedValue,
+            .CardSerial = txtCardSerial.Text,
+            .Education = cmbEducation.SelectedValue,
+            .MilitaryStatus = cmbMilitaryStatus.SelectedValue,
+            .MaritalStatus = cmbMaritalStatus.SelectedValue,
+            .MaritalCount = FixInput.TryGetNullableInteger(txtMaritalCount.Text),
+            .Insurance = cmbInsurance.SelectedValue,
+            .InsuranceCode = txtInsuranceCode.Text,
+            .Ownershipr = cmbOwnershipr.SelectedValue,
+            .WorkAddress = txtWorkAddress.Text,
+            .WorkAddressNo = txtWorkAddressNo.Text,
+            .SabtNo = txtSabtNo.Text,
+            .BrandName = txtBrandName.Text,
+            .PostalCode = txtPostalCode.Text,
+            .ZoneId = txtZoneId.Text,
+            .Area = FixInput.TryGetNullableInteger(txtArea.Text),
+            .SubsidyType = cmbSubsidyType.SelectedValue,
+            .FuelType = cmbFuelType.SelectedValue,
+            .PlateType = cmbPlateType.SelectedValue,
+            .Model = txtModel.Text,
+            .Tip = txtTip.Text,
+            .Vin = txtVin.Text,
+            .Motor = txtMotor.Text,
+            .Shasi = txtShasi.Text,
+            .Serial = txtSerial.Text,
+            .Holiday = cmbHoliday.SelectedValue,
+            .HouseStatus = cmbHouseStatus.SelectedValue,
+            .HomeAddress = txtHomeAddress.Text,
+            .HomeAddressNo = txtHomeAddressNo.Text,
+            .LicenseType = cmbLicenseType.SelectedValue,
+            .Grade = cmbGrade.SelectedValue,
+            .JobName = cmbJobName.Text,
+            .JobCode = cmbJobName.SelectedValue,
+            .Status = cmbStatus.SelectedValue,
+            .Validity = cmbValidity.SelectedValue,
+            .Barcode = txtBarcode.Text,
+            .ActionDate = txtActionDate.Text,
+            .IssueDate = txtIssueDate.Text,
+            .ExpiryDate = txtExpiryDate.Text,
+            .LegalType = cmbLegalType.SelectedValue,
+            .CompanyName = txtCompanyName.Text,
+            .CompanyId = txtCompanyId.Text,
+            .Notes = txtNote.Text,
+            .Partners = caseData?.Partners}
+
         System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                           Try
-                                                              caseData = DbManager.GetCompleteCaseById(CInt(caseId))
-                                                              If Not caseData Is Nothing Then
-                                                                  ' ContextIdle runs this after pending layout and
-                                                                  ' input work, so the named elements in the visual
-                                                                  ' tree can be found. If the fetch returns Nothing,
-                                                                  ' no handlers are wired at all.
-                                                                  Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.ContextIdle, New Action(Sub()
-                                                                                                                                                                ' The Try around the worker does not cover this
-                                                                                                                                                                ' lambda. It runs later on the UI thread, so
-                                                                                                                                                                ' exceptions here surface on the dispatcher, not in
-                                                                                                                                                                ' that Catch.
-                                                                                                                                                                Avatar = FindName("AvatarControl1")
-                                                                                                                                                                If Not Avatar Is Nothing Then
-                                                                                                                                                                    ' Handlers are added here and never removed. Each
-                                                                                                                                                                    ' load that reaches this point adds another copy, so
-                                                                                                                                                                    ' after two loads each one fires twice.
-                                                                                                                                                                    cmbJobName.AddHandler(SelectionChangedEvent, New SelectionChangedEventHandler(AddressOf CmbJobName_SelectionChanged))
-
-                                                                                                                                                                    AddHandler Avatar.GetUploadBox.PreviewMouseLeftButtonUp, Sub(s, e)
-                                                                                                                                                                                                                                 OpenCamera(Avatar)
-                                                                                                                                                                                                                             End Sub
-                                                                                                                                                                    ' This handler is attached to CaptureLostEvent, so
-                                                                                                                                                                    ' it runs when the upload box loses mouse capture,
-                                                                                                                                                                    ' not when the button is released.
-                                                                                                                                                                    Avatar.GetUploadBox.AddHandler(CaptureLostEvent, New MouseEventHandler(AddressOf GetUploadBoxMouseLeftButtonUp))
-                                                                                                                                                                End If
-                                                                                                                                                            End Sub))
-                                                              End If
+                                                              Dim response = CoreData.SaveCase(data)
+                                                              Dispatcher.BeginInvoke(Sub()
+                                                                                         If response IsNot Nothing AndAlso response.Success Then caseData = data
+                                                                                         onSaveCompleted(response)
+                                                                                     End Sub)
                                                           Catch ex As Exception
-
+                                                              Logger.Log("SaveCase Error : ", ex)
+                                                              Dispatcher.BeginInvoke(Sub() onSaveFailed(ex))
                                                           End Try
                                                       End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' The older name of the case load; LoadCaseInBackground fetches and fills the form.
+    ''' </summary>
+    Private Sub LoadCase(caseId As Integer)
+        LoadCaseInBackground(caseId)
     End Sub
 
     ''' <summary>
@@ -164,20 +182,7 @@ Partial Public Class CaseView
         ' پاکسازی قبلی گالری
         wrapGallery.Children.Clear()
 
-        System.Threading.ThreadPool.QueueUserWorkItem(Sub()
-                                                          Dim files = DbManager.GetAllFilesForCase(caseId)
-                                                          For Each f As DocumentsDto In files
-                                                              ' Invoke is synchronous, so the worker waits for
-                                                              ' each card to be built before it sends the next.
-                                                              ' Cards appear in the order GetAllFilesForCase
-                                                              ' returns them.
-                                                              Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Sub()
-                                                                                                                                                       AddImageToGallery(f.FileData, f.FileName)
-                                                                                                                                                   End Sub))
-
-                                                          Next
-
-                                                      End Sub)
+        LoadCaseFilesInBackground(caseId)
     End Sub
 
 
@@ -242,11 +247,11 @@ Partial Public Class CaseView
             card.Child = stack
 
             AddHandler card.MouseEnter, Sub(s, e)
-                                            ShowOverlay(card)
+                                            HighlightGalleryItem(card)
                                         End Sub
 
             AddHandler card.MouseLeave, Sub(s, e)
-                                            HideOverlay(card)
+                                            UnhighlightGalleryItem(card)
                                         End Sub
 
             ' The menu icon marks its button-up as handled, so this only runs for clicks elsewhere
@@ -326,15 +331,16 @@ Partial Public Class CaseView
                                        End Sub
 
             AddHandler saveAsItem.Click, Sub(s, e)
+                                             madrekImageFile = filename
+                                             btnSaveImageFromLeadGallery_Click(s, e)
                                          End Sub
 
             AddHandler deleteItem.Click, Sub(s, e)
-                                             Dim msg = "آیا مطمئن به خذف این فایل هستید؟"
-                                             ' ShowMessage returns False when the user declines,
-                                             ' and then nothing further happens.
-                                             Dim result As Boolean = MessageBoxes.ShowMessage(msg, "هشدار")
-
-                                             If Not result Then Exit Sub
+                                             ' deleteMadrekFile_Click asks first, and removes this
+                                             ' card once the file is deleted.
+                                             madrekImageFile = filename
+                                             MadrekImage = card
+                                             deleteMadrekFile_Click(s, e)
                                          End Sub
 
             ' Cards are only added when the image decoded.
@@ -354,9 +360,8 @@ Partial Public Class CaseView
             ' Get the extension to know what to try and load
             Dim extension As String = System.IO.Path.GetExtension(fileName).ToLower()
 
-            ' Run it asynchronously to prevent UI lag
-            System.Threading.ThreadPool.QueueUserWorkItem(Sub()
-                                                          End Sub)
+            ' openAttachment fetches on a pool thread, so the UI does not lag
+            openAttachment(extension, New LedgerAttachment With {.FileName = fileName})
 
         Catch ex As Exception
             ' This Catch covers only work done on the calling thread. Anything thrown inside the

@@ -8,8 +8,8 @@ Partial Public Class CaseView
 
 #Region " Fields "
     ''' <summary>
-    ''' Sentinel combo values stored next to real job values. LoadJobs treats both as "no
-    ''' selection", so no real job may use either number.
+    ''' Sentinel combo values. LoadJobs treats both as "no selection", so no real job may use
+    ''' either number.
     ''' </summary>
     Private Enum DdlJobValueTypes
         EmptyItem = -2000000000
@@ -44,7 +44,7 @@ Partial Public Class CaseView
             ' reads the dialog.
             Dim madrekImagePath = fileDialog.FileName
 
-            Threading.ThreadPool.QueueUserWorkItem(
+            System.Threading.ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
                     Dim b As Byte() = IO.File.ReadAllBytes(madrekImagePath)
@@ -102,7 +102,7 @@ Partial Public Class CaseView
     ''' </summary>
     Private Sub LoadCaseLedger(ByVal caseId As Integer)
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim ledgers = CoreData.GetCaseLedger(caseId)
@@ -133,7 +133,7 @@ Partial Public Class CaseView
 
     Private Sub LoadCaseLetters(ByVal caseId As Integer)
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim letters = CoreData.GetCaseLetters(caseId)
@@ -164,7 +164,7 @@ Partial Public Class CaseView
 
     Private Sub LoadCasePersons(ByVal caseId As Integer)
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
                 Dim persons = CoreData.GetCasePersons(caseId)
@@ -197,7 +197,7 @@ Partial Public Class CaseView
     ''' Skipped while a load is in flight. Once loaded, it is also skipped for Nothing or a sentinel
     ''' value, so only a real job value triggers a reload. The first load runs even for Nothing.
     ''' </summary>
-    Private Sub LoadJobs(ByVal selectedValue As Integer?)
+    Private Sub LoadJobs(Optional ByVal selectedValue As Integer? = Nothing)
 
         If _jobsLoading OrElse (_jobsLoaded AndAlso
             (selectedValue Is Nothing OrElse selectedValue = DdlJobValueTypes.EmptyItem OrElse selectedValue = DdlJobValueTypes.LoadMoreItem)) Then
@@ -207,39 +207,14 @@ Partial Public Class CaseView
         ' Both flags are reset only inside dispatcher callbacks, so they are read and written on
         ' the UI thread.
         _jobsLoading = True
-        _currentJobValue = selectedValue
+        ' Without a value the case's current job, set by LoadCaseInBackground, stays selected.
+        If selectedValue IsNot Nothing Then _currentJobValue = selectedValue
 
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Try
-                Dim jobsList = CoreData.GetCaseJobs(_currentPageNo).ToList
-
-                Dim items As New List(Of ComboItem)
-
-                ' The empty choice is added only on page 1.
-                If _currentPageNo = 1 Then
-                    items.Add(New ComboItem() With {
-                                    .Text = String.Empty,
-                                    .Value = DdlJobValueTypes.EmptyItem
-                                    })
-                End If
-
-                For Each job In jobsList
-                    items.Add(New ComboItem() With {
-                                .Text = job.Text,
-                                .Value = job.Value
-                                })
-                Next
-
-                ' Compares the total with this page's row count times the page number. For
-                ' example, a total of 120 with 50 rows on page 2 gives 100 < 120, so "load more"
-                ' is added.
-                If CoreData.TotalTaghazadarRecords > (jobsList.Count * _currentPageNo) Then
-                    items.Add(New ComboItem() With {
-                        .Text = "بارگیری سطوح پایین تر",
-                        .Value = DdlJobValueTypes.LoadMoreItem
-                        })
-                End If
+                ' Each item carries its licence type in Tag, which cmbJobName_SelectionChanged reads.
+                Dim items As List(Of ComboItem) = ComboSources.GetJobs()
 
                 Dispatcher.BeginInvoke(
                 Sub()
@@ -274,7 +249,7 @@ Partial Public Class CaseView
     Private Sub onSaveCompleted(ByVal updateResponseData As ApiResponseDto(Of Integer))
 
         If updateResponseData IsNot Nothing Then
-            If updateResponseData.IsSuccess Then
+            If updateResponseData.Success Then
                 _caseId = updateResponseData.Data
                 updateStatus()
                 MessageBox.Show("عملیات ذخیره سازی اطلاعات با موفقیت انجام شد", [String].Empty, MessageBoxButton.OK, MessageBoxImage.Information)

@@ -6,7 +6,12 @@ Partial Public Class CaseView
     Inherits UserControl
 
 #Region " Fields "
-
+    ''' <summary>
+    ''' The gallery file and card a menu item acts on; the card's menu sets them before calling
+    ''' deleteMadrekFile_Click or btnSaveImageFromLeadGallery_Click.
+    ''' </summary>
+    Private madrekImageFile As String
+    Private MadrekImage As Border
 
 #End Region
 
@@ -27,7 +32,7 @@ Partial Public Class CaseView
         If result = MessageBoxResult.Yes Then
             ' Every touch of a control goes back through Dispatcher.BeginInvoke, because WPF
             ' elements may only be used on the thread that created them.
-            Threading.ThreadPool.QueueUserWorkItem(
+            System.Threading.ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
                     ' The "madarek\" prefix must match the one used by GetImage and by the
@@ -60,7 +65,7 @@ Partial Public Class CaseView
         ' ShowDialog returns a nullable Boolean; a cancelled dialog gives False or Nothing, and
         ' both skip the save.
         If saveFileDialog.ShowDialog() Then
-            Threading.ThreadPool.QueueUserWorkItem(
+            System.Threading.ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
                     Dim b As Byte() = CoreData.GetImage("madarek\" + madrekImageFile, 0, 0, 75)
@@ -103,7 +108,7 @@ Partial Public Class CaseView
     ''' </summary>
     Private Sub openAttachment(ByVal imageFilePath As String,
                                ByVal attachment As LedgerAttachment)
-        Threading.ThreadPool.QueueUserWorkItem(
+        System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
             Dim b As Byte() = CoreData.GetImage("madarek\" + attachment.FileName, 0, 0, 75)
 
@@ -122,7 +127,7 @@ Partial Public Class CaseView
                     IO.File.WriteAllBytes(path, b)
                     Process.Start(path)
                 Else
-                    Dim bi = b.ToBitmapImage(0, 0)
+                    Dim bi = ImageExtensions.ToBitmapImage(b, 0, 0)
                     Dim viewer As New Window() With {
                     .Title = attachment.FileName,
                     .Width = 800,

@@ -615,6 +615,18 @@ End Sub)
 
     '-- Upload Files --
     Private Sub AddUploadButton()
+        ' The reference lets AddLetterFile disable this tile during an upload. Each call replaces
+        ' it with the newest tile.
+        _uploadButton = CreateUploadTile(AddressOf AddLetterFile, AddressOf ScanLetterFile)
+        ' The tile is appended after any file tiles already in the panel.
+        Me.wrapGallery.Children.Add(_uploadButton)
+    End Sub
+
+    ''' <summary>
+    ''' Builds the "+" tile whose file and scan halves run addFile and scanFile. The case gallery
+    ''' uses it too.
+    ''' </summary>
+    Friend Shared Function CreateUploadTile(addFile As Action, scanFile As Action) As Border
 
         ' Create upload button border
         Dim uploadBorder As New Border() With {
@@ -627,10 +639,6 @@ End Sub)
     .Background = Brushes.White,
     .Cursor = System.Windows.Input.Cursors.Hand
 }
-
-        ' The reference lets AddLetterFile disable this tile during an upload. Each call replaces
-        ' it with the newest tile.
-        _uploadButton = uploadBorder
 
         Dim uploadGrid As New Grid()
         ' The star row takes the space left above the 40-unit action bar, which keeps the "+"
@@ -774,15 +782,14 @@ End Sub)
                                           End Sub
 
         '-- کلیک بر روی فایل --
-        AddHandler fileButton.MouseLeftButtonUp, Sub(s, e) AddLetterFile()
+        AddHandler fileButton.MouseLeftButtonUp, Sub(s, e) addFile()
 
         '-- کلیک بر روی اسکن --
-        AddHandler scanButton.MouseLeftButtonUp, Sub(s, e) ScanLetterFile()
+        AddHandler scanButton.MouseLeftButtonUp, Sub(s, e) scanFile()
 
-        ' The tile is appended after any file tiles already in the panel.
-        Me.wrapGallery.Children.Add(uploadBorder)
+        Return uploadBorder
 
-    End Sub
+    End Function
 
     Private Sub AddLetterFile()
 
@@ -852,11 +859,19 @@ End Sub)
 
     'Scan Scanner --
     Private Sub ScanLetterFile()
+        ScanFile(Me, "docs", _LetterId, Sub() LoadLetterFiles(_LetterId.GetValueOrDefault()))
+    End Sub
+
+    ''' <summary>
+    ''' Scans one page into folder as the owner id plus ".jpg", then runs reload. The case gallery
+    ''' uses it too.
+    ''' </summary>
+    Friend Shared Sub ScanFile(owner As Visual, folder As String, ownerId As Integer?, reload As Action)
         ' Unlike the file upload, every step here runs on the UI thread, from the scan through the
         ' reload.
         Dim tempPath As String = Nothing
         Try
-            If _LetterId Is Nothing Then
+            If ownerId Is Nothing Then
                 MessageBox.Show("قبل از ذخیره اطلاعات امکان اسکن پیوست وجود ندارد", "",
                                          MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 Exit Sub
@@ -864,7 +879,7 @@ End Sub)
 
             ' The scanner dialog is parented to this control's window. Outside a window,
             ' PresentationSource is Nothing and the error goes to the Catch below.
-            Dim hwnd As IntPtr = CType(PresentationSource.FromVisual(Me), System.Windows.Interop.HwndSource).Handle
+            Dim hwnd As IntPtr = CType(PresentationSource.FromVisual(owner), System.Windows.Interop.HwndSource).Handle
             ' A GUID name keeps concurrent scans from sharing a temp file; Finally deletes it on
             ' every path.
             tempPath = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".jpg")
@@ -882,13 +897,13 @@ End Sub)
             Dim imgSvc As New ImageService()
             Dim resized As Byte() = imgSvc.Resize(bytes, 0, 0, 75)
 
-            ' A scan is always stored as the letter id plus ".jpg", after resizing.
-            CoreData.SaveFile("docs", _LetterId.ToString() & ".jpg", resized, False)
+            ' A scan is always stored as the owner id plus ".jpg", after resizing.
+            CoreData.SaveFile(folder, ownerId.ToString() & ".jpg", resized, False)
 
-            LoadLetterFiles(_LetterId.GetValueOrDefault())
+            reload()
 
         Catch ex As Exception
-            Logger.Log("Scan Letter File Error : ", ex)
+            Logger.Log("ScanFile Error : ", ex)
             MessageBox.Show("عملیات اسکن با خطا مواجه شد", "خطا",
                        MessageBoxButton.OK, MessageBoxImage.Error)
 
