@@ -6,7 +6,12 @@ Partial Public Class CaseView
     Inherits UserControl
 
 #Region " Fields "
-
+    ''' <summary>
+    ''' The gallery file and card a menu item acts on; the card's menu sets them before calling
+    ''' deleteMadrekFile_Click or btnSaveImageFromLeadGallery_Click.
+    ''' </summary>
+    Private madrekImageFile As String
+    Private MadrekImage As Border
 
 #End Region
 
@@ -122,7 +127,7 @@ Partial Public Class CaseView
                     IO.File.WriteAllBytes(path, b)
                     Process.Start(path)
                 Else
-                    Dim bi = b.ToBitmapImage(0, 0)
+                    Dim bi = ImageExtensions.ToBitmapImage(b, 0, 0)
                     Dim viewer As New Window() With {
                     .Title = attachment.FileName,
                     .Width = 800,
