@@ -36,11 +36,19 @@ Public Class FixInput
     ''' </summary>
     Public Shared Function DigitsOnly(value As Object) As String
         If value Is Nothing OrElse IsDBNull(value) Then Return ""
-        Dim sb As New System.Text.StringBuilder()
-        For Each ch As Char In Convert.ToString(value, CultureInfo.InvariantCulture)
-            If Char.IsDigit(ch) Then sb.Append(CChar(CStr(CharUnicodeInfo.GetDecimalDigitValue(ch))))
+        Return New String(AsciiDigits(Convert.ToString(value, CultureInfo.InvariantCulture)).Where(AddressOf Char.IsDigit).ToArray())
+    End Function
+
+    ''' <summary>
+    ''' Every decimal digit (Persian, Arabic-Indic or ASCII) becomes its ASCII digit; other
+    ''' characters stay.
+    ''' </summary>
+    Private Shared Function AsciiDigits(text As String) As String
+        Dim chars = text.ToCharArray()
+        For i = 0 To chars.Length - 1
+            If Char.IsDigit(chars(i)) Then chars(i) = ChrW(AscW("0"c) + CharUnicodeInfo.GetDecimalDigitValue(chars(i)))
         Next
-        Return sb.ToString()
+        Return New String(chars)
     End Function
 
     ''' <summary>
@@ -74,10 +82,7 @@ Public Class FixInput
         If value Is Nothing OrElse IsDBNull(value) Then Return Nothing
         Try
             If TypeOf value Is String Then
-                Dim text = CStr(value).Trim()
-                For Each ch As Char In text
-                    If Char.IsDigit(ch) Then text = text.Replace(ch, CChar(CStr(CharUnicodeInfo.GetDecimalDigitValue(ch))))
-                Next
+                Dim text = AsciiDigits(CStr(value).Trim())
                 Dim n As Integer
                 If Integer.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, n) Then Return n
                 Return Nothing
