@@ -1044,7 +1044,7 @@ FROM table1 WHERE 1=1"
 
                         If filter.FuelType.HasValue Then
                             sql &= " AND sokht like ?"
-                            Cmd.Parameters.AddWithValue("", FixInput.FuelType(filter.FuelType))
+                            Cmd.Parameters.AddWithValue("", FixInput.SubsidyType(filter.FuelType))
                         End If
 
                         ' An OrderBy value outside this list adds no ORDER BY at all, leaving row

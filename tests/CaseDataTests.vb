@@ -47,17 +47,20 @@ Public Class CaseDataTests
     End Sub
 
     <Fact>
-    Public Sub FilterCasesSplitsActiveFromExpiredAtTodayAndFiltersByLicenceType()
+    Public Sub FilterCasesSplitsActiveFromExpiredAtTodayAndFiltersByLicenceAndSubsidyType()
         Using New DataFolder()
             Dim today = ServerClock.TodayShamsi()
             CoreData.SaveCase(DataFolder.NewCase("0013542419", "علی", "کریمی", 2, 1, ServerClock.AddDaysShamsi(today, 30)))
             CoreData.SaveCase(DataFolder.NewCase("0067749828", "رضا", "احمدی", 2, 1, today))
-            CoreData.SaveCase(DataFolder.NewCase("0075315629", "سارا", "بهرامی", 1, 3))
+            Dim third = DataFolder.NewCase("0075315629", "سارا", "بهرامی", 1, 3)
+            third.SubsidyType = 2
+            CoreData.SaveCase(third)
 
             Assert.Equal(1001, CoreData.FilterCases(New FilterCasesRequestDto With {.StatusFilter = "ACTIVE"}).Single().CaseId)
             Assert.Equal(1002, CoreData.FilterCases(New FilterCasesRequestDto With {.StatusFilter = "EXPIRED"}).Single().CaseId)
             Dim licence1 = CoreData.FilterCases(New FilterCasesRequestDto With {.LicenseType = 1, .OrderBy = "LAST_NAME"})
             Assert.Equal({"احمدی", "کریمی"}, licence1.Select(Function(x) x.LastName))
+            Assert.Equal(1003, CoreData.FilterCases(New FilterCasesRequestDto With {.FuelType = 2}).Single().CaseId)
         End Using
     End Sub
 
