@@ -118,7 +118,7 @@ Partial Public Class CaseView
 	Private Sub LoadCaseFilesInBackground(caseId As Integer)
 		ThreadPool.QueueUserWorkItem(Sub()
 										 Try
-											 Dim files As List(Of String) = CoreData.GetFiles("madarek", caseId, ".jpg,.png,.pdf")
+											 Dim files As List(Of String) = CoreData.GetFiles("madarek", caseId, ".jpg,.jpeg,.png,.bmp,.pdf")
 											 ' Returning here still runs Finally, so the upload
 											 ' button is added even when there are no files.
 											 If files Is Nothing Then

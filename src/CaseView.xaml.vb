@@ -156,8 +156,16 @@ Partial Public Class CaseView
         System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                           Try
                                                               Dim response = CoreData.SaveCase(data)
+                                                              ' An insert stamps its own action date; it is read back so the form
+                                                              ' shows what was stored and the next save keeps it.
+                                                              If response IsNot Nothing AndAlso response.Success AndAlso Not _caseId.HasValue Then
+                                                                  data.ActionDate = CoreData.GetCase(response.Data)?.ActionDate
+                                                              End If
                                                               Dispatcher.BeginInvoke(Sub()
-                                                                                         If response IsNot Nothing AndAlso response.Success Then caseData = data
+                                                                                         If response IsNot Nothing AndAlso response.Success Then
+                                                                                             caseData = data
+                                                                                             txtActionDate.Text = data.ActionDate
+                                                                                         End If
                                                                                          onSaveCompleted(response)
                                                                                      End Sub)
                                                           Catch ex As Exception

@@ -309,10 +309,14 @@ Class DashboardView
             End Try
         End If
     End Sub
+    Private Sub btnRegister_Click(sender As Object, e As RoutedEventArgs)
+        LoginView.Register()
+    End Sub
     Private Sub StartAnnouncementSlider()
-        If AppSession.Announcements Is Nothing OrElse AppSession.Announcements.Count <= 1 Then Exit Sub
+        If AppSession.Announcements Is Nothing OrElse AppSession.Announcements.Count = 0 Then Exit Sub
 
         ShowAnnouncement()
+        If AppSession.Announcements.Count = 1 Then Exit Sub
 
         announcementTimer = New DispatcherTimer()
         announcementTimer.Interval = TimeSpan.FromSeconds(5)

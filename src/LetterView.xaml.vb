@@ -160,7 +160,7 @@ Public Class LetterView
 
         ThreadPool.QueueUserWorkItem(
             Sub()
-                Dim files As List(Of String) = CoreData.GetFiles("docs", letterId, ".jpg,.png,.pdf")
+                Dim files As List(Of String) = CoreData.GetFiles("docs", letterId, ".jpg,.jpeg,.png,.bmp,.pdf")
                 ' A Nothing list ends the load here, before the upload tile is posted.
                 If files Is Nothing Then Exit Sub
 

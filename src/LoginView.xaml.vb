@@ -359,7 +359,7 @@ Public Class LoginView : Inherits UserControl
 #End Region
 
 #Region " Register "
-    Private Sub Register()
+    Public Shared Sub Register()
 
         Dim id As String = AppSession.UserId.ToString
         Dim sig As String = CreateSignature(id)
@@ -369,7 +369,7 @@ Public Class LoginView : Inherits UserControl
 
     End Sub
 
-    Public Function CreateSignature(UserId As String) As String
+    Public Shared Function CreateSignature(UserId As String) As String
 
         Dim AppKey As String = "YOUR_APP_KEY"
 

@@ -232,6 +232,9 @@ Public Class PersonView
                                              ' save, a new person is treated as existing. _caseId
                                              ' is not changed here.
                                              _personId = CoreData.SaveCasePerson(personData)
+                                             ' Delete and letters also need the saved role and the case.
+                                             _roleType = personData.RoleType
+                                             If caseData Is Nothing Then caseData = CoreData.GetCase(_caseId.Value)
                                              ' This keeps the avatar's file name in step with the
                                              ' ID that was just saved.
                                              _nationalId = personData.NationalId
@@ -302,7 +305,7 @@ Public Class PersonView
             Return
         End If
 
-        ' personData comes from the last load or save. caseData is filled only by LoadCasePerson.
+        ' personData comes from the last load or save, and caseData from LoadCasePerson or the first save.
         Dim genderText = FixInput.Gender2(personData.Gender)
         Dim licText = FixInput.LicenseType(caseData.LicenseType)
         Dim gradeText = FixInput.Grade(caseData.Grade)
