@@ -187,7 +187,7 @@ Class DashboardView
         "Lorlavo")
 
         Dim filePath = IO.Path.Combine(dir, "lorlavo.exe")
-        Dim downloadUrl = "http://dl.portal.example/legacy/oldclient.exe"
+        Dim downloadUrl = "https://dl.portal.example/legacy/oldclient.exe"
 
         Try
             If Not IO.Directory.Exists(dir) Then

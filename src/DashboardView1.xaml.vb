@@ -144,7 +144,7 @@ Public Class DashboardView1
         Dim folder = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Lorlavo")
         Dim fileName = "lorlavo.exe"
         Dim fullPath = IO.Path.Combine(folder, fileName)
-        Dim downloadURL = "http://downloads.example/lorlavo/asnafold.exe"
+        Dim downloadURL = "https://downloads.example/lorlavo/asnafold.exe"
 
         Try
             If Not IO.Directory.Exists(folder) Then IO.Directory.CreateDirectory(folder)

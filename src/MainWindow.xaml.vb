@@ -158,7 +158,7 @@ Partial Public Class MainWindow
     End Sub
     Public Function CheckUpdate(ByVal unionId As Integer, ByVal version As String) As UpdateResponseDto
         Dim http = New HttpProvider()
-        Dim url = String.Format("http://updates.example/checkupdate?unionid={0}&version={1}", unionId, version)
+        Dim url = String.Format("https://updates.example/checkupdate?unionid={0}&version={1}", unionId, version)
         Dim js As New Web.Script.Serialization.JavaScriptSerializer()
         Dim result As HttpResultDto = Nothing
         Dim updateInfo As UpdateResponseDto = Nothing

@@ -8,6 +8,7 @@ Public Class TCPServer
     Private listenThread As Thread
     Private running As Boolean = False
     Private _provider As IDataProvider = New AccessProvider()
+    Private ReadOnly clients As New List(Of TcpClient)
 
     Public ReadOnly Property IsRunning As Boolean
         Get
@@ -70,6 +71,12 @@ Public Class TCPServer
                 listener = Nothing
             End If
             If listenThread IsNot Nothing AndAlso listenThread.IsAlive Then listenThread.Join(1000)
+            SyncLock clients
+                For Each c In clients
+                    c.Close()
+                Next
+                clients.Clear()
+            End SyncLock
             Return True
         Catch ex As Exception
             Logger.Log("StopServer Error", ex)
@@ -81,6 +88,9 @@ Public Class TCPServer
         While running
             Try
                 Dim client = listener.AcceptTcpClient()
+                SyncLock clients
+                    clients.Add(client)
+                End SyncLock
                 Dim clientThread As New Thread(AddressOf HandleClientComm)
                 clientThread.IsBackground = True
                 clientThread.Start(client)
@@ -97,7 +107,7 @@ Public Class TCPServer
     Private Sub StartHostAnnouncement(state As Object)
         Try
             Dim localIP As String = GetPrimaryLocalIP()
-            Dim url = "http://hosts.example/updateTcpHost?&token=" & Uri.EscapeDataString(AppConfig.token) & "&ip=" & Uri.EscapeDataString(localIP)
+            Dim url = "https://hosts.example/updateTcpHost?&token=" & Uri.EscapeDataString(AppConfig.token) & "&ip=" & Uri.EscapeDataString(localIP)
             Using webClient As New Net.WebClient()
                 webClient.DownloadString(url)
             End Using
@@ -112,12 +122,14 @@ Public Class TCPServer
             Using client
                 Dim stream As NetworkStream = client.GetStream()
                 Dim buffer(4095) As Byte
+                Dim decoder = Encoding.UTF8.GetDecoder()
+                Dim chars(Encoding.UTF8.GetMaxCharCount(buffer.Length) - 1) As Char
                 Dim bytesRead As Integer
                 Dim sb As New StringBuilder()
                 Do
                     bytesRead = stream.Read(buffer, 0, buffer.Length)
                     If bytesRead = 0 Then Exit Do
-                    sb.Append(Encoding.UTF8.GetString(buffer, 0, bytesRead))
+                    sb.Append(chars, 0, decoder.GetChars(buffer, 0, bytesRead, chars, 0))
                     While True
                         Dim current = sb.ToString()
                         Dim index = current.IndexOf(vbLf)
@@ -373,7 +385,11 @@ Public Class TCPServer
                 Loop
             End Using
         Catch ex As Exception
-            Logger.Log(ex)
+            If running Then Logger.Log(ex)
+        Finally
+            SyncLock clients
+                clients.Remove(client)
+            End SyncLock
         End Try
     End Sub
 

@@ -610,6 +610,8 @@ Public Class TcpProvider
                 End If
 
                 client.EndConnect(result)
+                client.ReceiveTimeout = 5000
+                client.SendTimeout = 5000
 
                 Using stream = client.GetStream()
                     Dim requestBytes = System.Text.Encoding.UTF8.GetBytes(jsonRequest & vbLf)

@@ -122,8 +122,44 @@ Public Class TcpServerTests
     End Sub
 
     <Fact>
+    Public Sub ACharacterSplitAcrossTwoReadsArrivesWhole()
+        Dim request = Text.Encoding.UTF8.GetBytes("{""Action"":""SAVE_JOB"",""Data"":{""JobName"":""" & New String("x"c, 4050) & "قنادی"",""JobCode"":1}}" & vbLf)
+        Using tcp As New TcpClient("127.0.0.1", AppConfig.TcpPort)
+            Dim stream = tcp.GetStream()
+            stream.Write(request, 0, 4095)
+            Threading.Thread.Sleep(300)
+            stream.Write(request, 4095, request.Length - 4095)
+            Assert.True(Json.Deserialize(Of ApiResponseDto(Of Object))(New StreamReader(stream).ReadLine()).Success)
+        End Using
+        Assert.EndsWith("قنادی", client.GetJobs().Single().JobName)
+    End Sub
+
+    <Fact>
+    Public Sub AStalledServerLeavesGetImageWithNothing()
+        Dim silent As New TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        AppConfig.TcpPort = CType(silent.LocalEndpoint, IPEndPoint).Port
+        Dim fetch = Task.Run(Function() client.GetImage("madarek\1001.jpg"))
+        Assert.True(fetch.Wait(20000))
+        Assert.Null(fetch.Result)
+        silent.Stop()
+    End Sub
+
+    <Fact>
     Public Sub AStoppedServerFailsWithTheProgramsOwnMessage()
+        Dim open As New TcpClient("127.0.0.1", AppConfig.TcpPort)
+        Dim openStream = open.GetStream()
+        Dim ask = Text.Encoding.UTF8.GetBytes("{""Action"":""GET_JOBS""}" & vbLf)
+        openStream.Write(ask, 0, ask.Length)
+        Dim reader As New StreamReader(openStream)
+        Assert.NotNull(reader.ReadLine())
         Assert.True(server.StopServer())
+        Try
+            openStream.Write(ask, 0, ask.Length)
+            Assert.Null(reader.ReadLine())
+        Catch closed As IOException
+        End Try
+        open.Close()
         Assert.False(server.IsRunning)
         Dim ex = Assert.Throws(Of Exception)(Function() client.GetJobs())
         Assert.Equal("ارتباط با سرور برقرار نشد", ex.Message)
