@@ -1958,7 +1958,7 @@ WHERE id=?"
                     Dim totalDebt = If(IsDBNull(totalObj), 0, CInt(totalObj))
 
                     Using updCase = New OleDbCommand(
-            "UPDATE Table1 SET bedehkar=? WHERE id=?", conn)
+            "UPDATE Table1 SET bedehkar=?, sent=0 WHERE id=?", conn)
 
                         updCase.Parameters.AddWithValue("", totalDebt)
                         updCase.Parameters.AddWithValue("", caseId)

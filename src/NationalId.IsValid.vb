@@ -20,7 +20,7 @@ Partial Public Class NationalId
 			Return False
 		End If
 
-		If Not IsNumeric(nationalCode) Then
+		If Not nationalCode.All(Function(c) c >= "0"c AndAlso c <= "9"c) Then
 			Return False
 		End If
 

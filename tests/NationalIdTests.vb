@@ -6,6 +6,7 @@ Public Class NationalIdTests
         Assert.False(NationalId.IsValid("0013542418"))
         Assert.False(NationalId.IsValid("1111111111"))
         Assert.False(NationalId.IsValid("00135424"))
+        Assert.False(NationalId.IsValid("+013542419"))
     End Sub
 
     <Fact>

@@ -33,7 +33,9 @@ Public Class PersonLedgerDataTests
             Assert.Equal({0D, 500D}, entries.Select(Function(e) e.Debit.Value))
             Assert.Equal("حق عضویت", entries(1).Description)
 
+            CoreData.SetCasesSynced({1001})
             Assert.Equal(-200, CoreData.DeleteLedger(entries(1).LedgerId.Value))
+            Assert.Equal(1001, CoreData.GetCasesForSync(10).Single().CaseId)
             Assert.Equal(-200, CoreData.GetCase(1001).DebtBalance)
             Assert.Equal(0, CoreData.DeleteLedger(entries(1).LedgerId.Value))
         End Using
