@@ -63,8 +63,12 @@ Public NotInheritable Class AppSession
     ' =========================================
     Public Shared Sub Clear()
         UserId = 0
+        UserName = ""
         FirstName = ""
         LastName = ""
+        NationalId = ""
+        BirthDate = ""
+        Mobile = ""
         UnionId = 0
         UnionName = ""
         UnionTitle = ""
@@ -80,6 +84,7 @@ Public NotInheritable Class AppSession
         LicensePending = 0
         LicenseExpired = 0
         LicenseCancelled = 0
+        Announcements = New List(Of AnnouncementDto)
     End Sub
 
 End Class

@@ -14,6 +14,7 @@ Public Class AvatarControl
 
     Private _menu As ContextMenu
     Private _avatarBytes As Byte()
+    Private _loadVersion As Integer
 
     Private ReadOnly _shape As Shape
     Private ReadOnly _folder As String
@@ -74,14 +75,16 @@ Public Class AvatarControl
     Private Sub LoadAvatar()
         Dim fileName As String = _getFileName()
         If String.IsNullOrEmpty(fileName) Then Exit Sub
+        ' A later load or a picked photo raises the version, so this load's late result is dropped.
+        _loadVersion += 1
+        Dim version As Integer = _loadVersion
         ' run in a thread
         System.Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                    Try
                                                        Dim data As Byte() = CoreData.GetImage(_folder & "\" & fileName & ".jpg", 0, 0, 75L)
-                                                       ' Assigned on the pool thread, before the picture is
-                                                       ' drawn.
-                                                       _avatarBytes = data
                                                        _shape.Dispatcher.BeginInvoke(Sub()
+                                                                                         If version <> _loadVersion Then Exit Sub
+                                                                                         _avatarBytes = data
                                                                                          If data IsNot Nothing AndAlso data.Length > 0 Then
                                                                                              ShowAvatar(data)
                                                                                          Else
@@ -91,7 +94,7 @@ Public Class AvatarControl
                                                    Catch ex As Exception
                                                        Logger.Log("AvatarControl.LoadAvatar Error", ex)
                                                        _shape.Dispatcher.BeginInvoke(Sub()
-                                                                                         _shape.Fill = Nothing
+                                                                                         If version = _loadVersion Then _shape.Fill = Nothing
                                                                                      End Sub)
                                                    End Try
                                                End Sub)
@@ -153,6 +156,7 @@ Public Class AvatarControl
         ' The resized bytes are kept, shown and stored, in that order. The picture updates even if
         ' the background save later fails.
         Dim data As Byte() = ResizeAvatar(bytes)
+        _loadVersion += 1
         _avatarBytes = data
         ShowAvatar(data)
         SaveAvatar(data)

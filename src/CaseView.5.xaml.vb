@@ -17,12 +17,13 @@ Partial Public Class CaseView
 		' Dispatcher.BeginInvoke on the UI thread.
 		ThreadPool.QueueUserWorkItem(Sub()
 										 Try
-											 caseData = CoreData.GetCase(caseId)
+											 Dim loaded = CoreData.GetCase(caseId)
 											 Dispatcher.BeginInvoke(Sub()
 																		' Results arriving after the user has moved to
 																		' another case are dropped, so a slow load cannot
 																		' overwrite the case now on screen.
 																		If caseId = _currentCaseId Then
+																			caseData = loaded
 																			Try
 																				If caseData IsNot Nothing Then
 																					txtFullName.Text = caseData.FirstName & " " & caseData.LastName

@@ -26,6 +26,13 @@ Partial Public Class CaseView
     ''' </summary>
     Private Sub Upload_Click(sender As Object, e As RoutedEventArgs)
 
+        ' Files are named after the case id, so a case must be saved before files can be added.
+        If Not _caseId.HasValue Then
+            MessageBox.Show("قبل از ذخیره اطلاعات امکان افزودن پیوست وجود ندارد", "",
+                                     MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Exit Sub
+        End If
+
         Dim fileDialog As New OpenFileDialog()
         fileDialog.Filter = "سریع ترین پسوند ها|*.pdf;*.jpg;*.png;*.jpeg;*.bmp;*.doc;*.docx;|" +
                             "گزینه های دیگر(*.*)|*.*"
@@ -50,8 +57,8 @@ Partial Public Class CaseView
                     Dim b As Byte() = IO.File.ReadAllBytes(madrekImagePath)
                     Dim ex = IO.Path.GetExtension(madrekImagePath)
                     ' The stored name is the case id plus the original extension. For example,
-                    ' case 1234 and "scan.PDF" give "1234.PDF". With no case id yet the name is
-                    ' "0.PDF", and a second upload with the same extension produces the same name.
+                    ' case 1234 and "scan.PDF" give "1234.PDF"; with overwrite False, SaveFile
+                    ' numbers a second upload with the same extension ("1234-1.PDF").
                     Dim filename = _caseId.GetValueOrDefault.ToString + ex
                     Dim res = CoreData.SaveFile("madarek",
                                                 filename,

@@ -121,11 +121,15 @@ Partial Public Class CaseView
                                      MessageBoxImage.Error)
                 ElseIf imageFilePath = ".pdf" Then
                     ' The temp copy keeps the attachment's own file name, so opening the same
-                    ' attachment again overwrites the earlier copy.
+                    ' attachment again overwrites the earlier copy, or shows why it could not.
                     Dim path = IO.Path.Combine(IO.Path.GetTempPath(),
                                                IO.Path.GetFileName(attachment.FileName))
-                    IO.File.WriteAllBytes(path, b)
-                    Process.Start(path)
+                    Try
+                        IO.File.WriteAllBytes(path, b)
+                        Process.Start(path)
+                    Catch ex As Exception
+                        MessageBox.Show("خطا: " & ex.Message)
+                    End Try
                 Else
                     Dim bi = ImageExtensions.ToBitmapImage(b, 0, 0)
                     Dim viewer As New Window() With {

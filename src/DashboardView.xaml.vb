@@ -19,7 +19,10 @@ Class DashboardView
     End Sub
     Private Sub DashboardView_Loaded(sender As Object, e As RoutedEventArgs)
 
-        If _dashboardLoaded Then Return
+        If _dashboardLoaded Then
+            timer.Start()
+            Return
+        End If
 
         txtUnionTitle.Text = AppSession.UnionTitle
         txtUnionAddress.Text = AppSession.UnionAddress
@@ -58,6 +61,9 @@ Class DashboardView
 
         LodingDashboard()
 
+    End Sub
+    Private Sub DashboardView_Unloaded(sender As Object, e As RoutedEventArgs)
+        timer?.Stop()
     End Sub
     Private Sub LodingDashboard()
 

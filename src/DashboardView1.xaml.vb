@@ -14,7 +14,10 @@ Public Class DashboardView1
         InitializeComponent()
     End Sub
     Private Sub Dashboard_Loaded(sender As Object, e As RoutedEventArgs)
-        If _dashboardLoaded Then Return
+        If _dashboardLoaded Then
+            timer.Start()
+            Return
+        End If
         txtUnionTitle.Text = AppSession.UnionTitle
         txtUnionAddress.Text = AppSession.UnionAddress
         txtUnionPhone.Text = AppSession.UnionPhone
@@ -44,6 +47,10 @@ Public Class DashboardView1
 
         LodingDashboard()
 
+    End Sub
+
+    Private Sub Dashboard_Unloaded(sender As Object, e As RoutedEventArgs)
+        timer?.Stop()
     End Sub
 
     Private Sub LodingDashboard()
@@ -198,8 +205,9 @@ Public Class DashboardView1
         Dim key As Byte() = Encoding.UTF8.GetBytes("YOUR_SIGNATURE_KEY")
         Dim msg As Byte() = Encoding.UTF8.GetBytes(UserId)
 
-        Dim hmac As New System.Security.Cryptography.HMACSHA256(key)
-        Return BitConverter.ToString(hmac.ComputeHash(msg)).Replace("-", "").ToLower()
+        Using hmac As New System.Security.Cryptography.HMACSHA256(key)
+            Return BitConverter.ToString(hmac.ComputeHash(msg)).Replace("-", "").ToLower()
+        End Using
     End Function
 
 

@@ -89,6 +89,7 @@ Public Class HttpProvider
                     result.StatusCode = CInt(httpResp.StatusCode)
                 Catch
                 End Try
+                ex.Response.Close()
             End If
 
         Catch ex As Exception

@@ -67,9 +67,10 @@ Public Class HttpProvider2
                 ' statusCode holds the server's code only when a response came back. Without a
                 ' response, error stays Nothing.
                 If ex.Response IsNot Nothing Then
-                    Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
-                    result("error") = "HTTP_ERROR"
-                    result("statusCode") = CInt(resp.StatusCode)
+                    Using resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
+                        result("error") = "HTTP_ERROR"
+                        result("statusCode") = CInt(resp.StatusCode)
+                    End Using
                 End If
             Else
                 result("error") = "NETWORK_ERROR"

@@ -34,10 +34,10 @@ Public Class ImageService
                     If scale > 1.0 Then scale = 1.0
                 End If
 
-                ' CInt rounds, so a very small scale can yield 0, and the Bitmap constructor
-                ' throws on a zero size.
-                Dim newWidth = CInt(img.Width * scale)
-                Dim newHeight = CInt(img.Height * scale)
+                ' CInt rounds, so a very small scale can yield 0; each side is kept at one pixel
+                ' at least, since the Bitmap constructor throws on a zero size.
+                Dim newWidth = Math.Max(1, CInt(img.Width * scale))
+                Dim newHeight = Math.Max(1, CInt(img.Height * scale))
 
                 Using bitmap = New Bitmap(newWidth, newHeight)
                     Using g = Graphics.FromImage(bitmap)

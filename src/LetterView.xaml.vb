@@ -160,65 +160,73 @@ Public Class LetterView
 
         ThreadPool.QueueUserWorkItem(
             Sub()
-                Dim files As List(Of String) = CoreData.GetFiles("docs", letterId, ".jpg,.jpeg,.png,.bmp,.pdf")
-                ' A Nothing list ends the load here, before the upload tile is posted.
-                If files Is Nothing Then Exit Sub
+                Try
+                    Dim files As List(Of String) = CoreData.GetFiles("docs", letterId, ".jpg,.jpeg,.png,.bmp,.pdf")
+                    ' A Nothing list ends the load here; Finally still posts the upload tile.
+                    If files Is Nothing Then Exit Sub
 
-                For Each file In files
+                    For Each file In files
 
-                    Dim ext As String = System.IO.Path.GetExtension(file).ToLower()
+                        Dim ext As String = System.IO.Path.GetExtension(file).ToLower()
 
-                    If ext = ".jpg" OrElse ext = ".jpeg" OrElse
-                        ext = ".png" OrElse ext = ".bmp" Then
-                        ' --- IMAGE FILE ---
-                        Try
-                            Dim imageData As Byte()
-                            imageData = CoreData.GetImage(file, 0, 100, 50)
-                            ' Files whose thumbnail comes back empty get no tile and no message.
-                            If imageData Is Nothing OrElse imageData.Length = 0 Then Continue For
-                            ' Each tile is posted separately. BeginInvoke at one priority runs in
-                            ' order, so tiles appear in list order, and the upload tile posted at
-                            ' the end comes last.
-                            Me.Dispatcher.BeginInvoke(
-                            Sub()
-                                AddImageToGallery(imageData, file)
-                            End Sub)
-                        Catch ex As Exception
-                            Me.Dispatcher.BeginInvoke(Sub()
-                                                          MessageBox.Show("پیوست های نامه بارگذاری نشد" & vbCrLf & ex.Message,
-                                                                          "خطا", MessageBoxButton.OK, MessageBoxImage.Hand)
-                                                      End Sub)
-                        End Try
-                    ElseIf ext = ".pdf" Then
-                        ' --- PDF FILE → show PDF icon image ---
-                        Dim pdfIcon As Byte()
-                        ' No PDF bytes are fetched for the gallery; every PDF tile shows the same
-                        ' icon from the application resources.
-                        Dim pdfStream = Application.GetResourceStream(
-                                    New Uri("pack://application:,,,/Icons/pdf-64.png"))
-                        If pdfStream IsNot Nothing Then
-                            ' ReDim takes the upper bound, hence Length - 1. For example, a
-                            ' 1,000-byte stream gives ReDim pdfIcon(999), which is 1,000 elements.
-                            ReDim pdfIcon(pdfStream.Stream.Length - 1)
-                            pdfStream.Stream.Read(pdfIcon, 0, pdfIcon.Length)
-                            Me.Dispatcher.BeginInvoke(
-                            Sub()
-                                ' The PDF tile is skipped if the control has been unloaded by the
-                                ' time this runs.
-                                If Me.IsLoaded Then
-                                    AddImageToGallery(pdfIcon, file)
-                                End If
-                            End Sub)
+                        If ext = ".jpg" OrElse ext = ".jpeg" OrElse
+                            ext = ".png" OrElse ext = ".bmp" Then
+                            ' --- IMAGE FILE ---
+                            Try
+                                Dim imageData As Byte()
+                                imageData = CoreData.GetImage(file, 0, 100, 50)
+                                ' Files whose thumbnail comes back empty get no tile and no message.
+                                If imageData Is Nothing OrElse imageData.Length = 0 Then Continue For
+                                ' Each tile is posted separately. BeginInvoke at one priority runs in
+                                ' order, so tiles appear in list order, and the upload tile posted at
+                                ' the end comes last.
+                                Me.Dispatcher.BeginInvoke(
+                                Sub()
+                                    AddImageToGallery(imageData, file)
+                                End Sub)
+                            Catch ex As Exception
+                                Me.Dispatcher.BeginInvoke(Sub()
+                                                              MessageBox.Show("پیوست های نامه بارگذاری نشد" & vbCrLf & ex.Message,
+                                                                              "خطا", MessageBoxButton.OK, MessageBoxImage.Hand)
+                                                          End Sub)
+                            End Try
+                        ElseIf ext = ".pdf" Then
+                            ' --- PDF FILE → show PDF icon image ---
+                            Dim pdfIcon As Byte()
+                            ' No PDF bytes are fetched for the gallery; every PDF tile shows the same
+                            ' icon from the application resources.
+                            Dim pdfStream = Application.GetResourceStream(
+                                        New Uri("pack://application:,,,/Icons/pdf-64.png"))
+                            If pdfStream IsNot Nothing Then
+                                ' ReDim takes the upper bound, hence Length - 1. For example, a
+                                ' 1,000-byte stream gives ReDim pdfIcon(999), which is 1,000 elements.
+                                ReDim pdfIcon(pdfStream.Stream.Length - 1)
+                                pdfStream.Stream.Read(pdfIcon, 0, pdfIcon.Length)
+                                pdfStream.Stream.Dispose()
+                                Me.Dispatcher.BeginInvoke(
+                                Sub()
+                                    ' The PDF tile is skipped if the control has been unloaded by the
+                                    ' time this runs.
+                                    If Me.IsLoaded Then
+                                        AddImageToGallery(pdfIcon, file)
+                                    End If
+                                End Sub)
+                            End If
                         End If
-                    End If
-                Next
+                    Next
 
-                ' Add "+" button after all items are added
-                Me.Dispatcher.BeginInvoke(
+                Catch ex As Exception
+                    Me.Dispatcher.BeginInvoke(Sub()
+                                                  MessageBox.Show("پیوست های نامه بارگذاری نشد" & vbCrLf & ex.Message,
+                                                                  "خطا", MessageBoxButton.OK, MessageBoxImage.Hand)
+                                              End Sub)
+                Finally
+                    ' Add "+" button after all items are added
+                    Me.Dispatcher.BeginInvoke(
 Sub()
     AddUploadButton()
 End Sub)
-
+                End Try
             End Sub)
     End Sub
 
@@ -561,16 +569,18 @@ End Sub)
 
     '-- Show full image in a separate window --
     Private Sub ShowFullImage(fileName As String)
-        ' This Try covers only the queueing. The fetch and the display run later on other threads,
-        ' outside it.
+        ' This Try covers the queueing. The fetch and the display run later on other threads, each
+        ' in a Try of its own.
         Try
             ' Async File Get
             Dim ext As String = System.IO.Path.GetExtension(fileName).ToLower()
             ThreadPool.QueueUserWorkItem(
             Sub()
+                Try
                 Dim data As Byte() = CoreData.GetImage("docs\" & fileName, 0, 0, 75)
                 Me.Dispatcher.BeginInvoke(
             Sub()
+                Try
                 If data Is Nothing Then
                     MessageBox.Show("خطا در بارگذاری تصویر", "", System.Windows.MessageBoxButton.OK,
                                     System.Windows.MessageBoxImage.Error)
@@ -604,7 +614,13 @@ End Sub)
                     ' is closed.
                     win.ShowDialog()
                 End If
+                Catch ex As Exception
+                    MessageBox.Show("خطا: " & ex.Message)
+                End Try
             End Sub)
+                Catch ex As Exception
+                    Me.Dispatcher.BeginInvoke(Sub() MessageBox.Show("خطا: " & ex.Message))
+                End Try
             End Sub)
 
         Catch ex As Exception
@@ -898,7 +914,10 @@ End Sub)
             Dim resized As Byte() = imgSvc.Resize(bytes, 0, 0, 75)
 
             ' A scan is always stored as the owner id plus ".jpg", after resizing.
-            CoreData.SaveFile(folder, ownerId.ToString() & ".jpg", resized, False)
+            If String.IsNullOrEmpty(CoreData.SaveFile(folder, ownerId.ToString() & ".jpg", resized, False)) Then
+                MessageBox.Show("ذخیره فایل انجام نشد", "", MessageBoxButton.OK, MessageBoxImage.Error)
+                Exit Sub
+            End If
 
             reload()
 

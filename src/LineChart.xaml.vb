@@ -56,6 +56,9 @@ Partial Public Class LineChart
 
         _axisBrush = TryCast(TryFindResource("Color.Text.Secondary"), Brush)
         If _axisBrush Is Nothing Then _axisBrush = Brushes.Gray
+
+        _gridBrush = TryCast(TryFindResource("Color.Text.Disabled"), Brush)
+        If _gridBrush Is Nothing Then _gridBrush = Brushes.Gray
         
         DrawChart()
     End Sub
@@ -88,8 +91,8 @@ Partial Public Class LineChart
         ' An all-zero series would otherwise divide by zero when scaling.
         If maxVal = 0 Then maxVal = 1
         ' Points are spread evenly so the first sits at x = 0 and the last at x = w, e.g. 7 values
-        ' over 350 gives a step of about 58.3.
-        Dim stepX As Double = w / (_values.Count - 1)
+        ' over 350 gives a step of about 58.3. A single value sits at x = 0.
+        Dim stepX As Double = If(_values.Count > 1, w / (_values.Count - 1), 0)
         
         Dim chartLine As New Polyline With {
             .Stroke = _lineBrush,
@@ -153,7 +156,7 @@ Partial Public Class LineChart
         If _labels.Count = 0 Then Return
         
         ' Uses the same spacing as the points, so label i lines up with value i.
-        Dim stepX As Double = width / (_labels.Count - 1)
+        Dim stepX As Double = If(_labels.Count > 1, width / (_labels.Count - 1), 0)
         
         For i As Integer = 0 To _labels.Count - 1
             Dim xPos As Double = i * stepX

@@ -223,7 +223,7 @@ Public Class LoginView : Inherits UserControl
 
                                                  Application.Settings.UserName = user
                                                  Application.Settings.PassWord = If(remember, pass, "")
-                                                 Application.Settings.UserPass = user & pass
+                                                 Application.Settings.UserPass = CreateSignature(user & pass)
                                                  Application.Settings.AppMode = AppConfig.AppMode
                                                  Application.Settings.TcpHost = AppConfig.TcpHost
                                                  Application.Settings.TcpPort = AppConfig.TcpPort
@@ -269,7 +269,7 @@ Public Class LoginView : Inherits UserControl
             ResetBusy()
 
             'try offline login if user/pass is same as last online
-            If user & pass = Application.Settings.UserPass Then
+            If CreateSignature(user & pass) = Application.Settings.UserPass OrElse user & pass = Application.Settings.UserPass Then
 
                 AppSession.UserId = Application.Settings.UserId
                 AppSession.UserName = Application.Settings.UserName
@@ -376,11 +376,12 @@ Public Class LoginView : Inherits UserControl
         Dim keyBytes As Byte() = Encoding.UTF8.GetBytes(AppKey)
         Dim dataBytes As Byte() = Encoding.UTF8.GetBytes(UserId)
 
-        Dim hmac As New HMACSHA256(keyBytes)
+        Using hmac As New HMACSHA256(keyBytes)
 
-        Dim hashBytes As Byte() = hmac.ComputeHash(dataBytes)
+            Dim hashBytes As Byte() = hmac.ComputeHash(dataBytes)
 
-        Return BitConverter.ToString(hashBytes).Replace("-", "").ToLower()
+            Return BitConverter.ToString(hashBytes).Replace("-", "").ToLower()
+        End Using
 
     End Function
 #End Region

@@ -84,11 +84,12 @@ Public Class MessageBoxEx
             txtDetails.Text = details
         End If
 
-        ' OKCancel matches no case, so it shows only the OK button from the XAML defaults, and
-        ' Cancel is never offered.
+        ' OK is visible from the XAML defaults; each set adds or hides its own buttons.
         Select Case buttons
             Case System.Windows.MessageBoxButton.OK
                 btnOK.Visibility = Visibility.Visible
+            Case System.Windows.MessageBoxButton.OKCancel
+                btnCancel.Visibility = Visibility.Visible
             Case System.Windows.MessageBoxButton.YesNo
                 btnYes.Visibility = Visibility.Visible
                 btnNo.Visibility = Visibility.Visible

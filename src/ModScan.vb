@@ -11,7 +11,7 @@ Module ModScan
     Public Declare Function TWAIN_IsAvailable Lib "EZTW32.DLL" () As Integer
 
     Public Function IsScannerAvailable() As Boolean
-        Return TWAIN_IsAvailable() = 0
+        Return TWAIN_IsAvailable() <> 0
     End Function
 
     Public Function SelectScanner(ByVal hwnd As IntPtr) As Boolean

@@ -295,8 +295,8 @@ Public Class PersonView
 
     Private Sub btnAddLetter_Click(sender As Object, e As RoutedEventArgs) Handles btnAddLetter.Click
 
-        ' Letters need a case ID. Without one, nothing opens.
-        If Not _caseId.HasValue Then
+        ' Letters need a case ID and a saved person. Without them, nothing opens.
+        If Not _caseId.HasValue OrElse personData Is Nothing Then
             MessageBox.Show("قبل از ذخیره اطلاعات امکان صدور نامه وجود ندارد", "", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
@@ -338,7 +338,7 @@ Public Class PersonView
                                                                           + caseData.BrandName + " می باشند لذا خواهشمند است نسبت به ارسال نتیجه استعلام بهداشت نامبرده به این اتحادیه اقدامات لازم را معمول فرمائید. "
 
                                              Return result
-                                         End Function, "Letter_Behdasht_" + _caseId?.ToString() + _personId?.ToString())
+                                         End Function, "Letter_Behdasht_" + _caseId?.ToString() + "_" + _personId?.ToString())
 
             Case "AzmonFani"
                 ShellView.RequestOpenTab("آزمون فنی",
@@ -357,7 +357,7 @@ Public Class PersonView
                                                                           + "لذا خواهشمند است نسبت به ارسال نتیجه آزمون فنی نامبرده به این اتحادیه اقدامات لازم را معمول فرمائید."
 
                                              Return result
-                                         End Function, "Letter_AzmonFani_" + _caseId?.ToString() + _personId?.ToString())
+                                         End Function, "Letter_AzmonFani_" + _caseId?.ToString() + "_" + _personId?.ToString())
 
             Case "AhkamTejarat"
                 ShellView.RequestOpenTab("احکام تجارت",
@@ -380,7 +380,7 @@ Public Class PersonView
 
                                              Return result
                                          End Function,
-                                         "Letter_AhkamTejarat_" + _caseId?.ToString() + _personId?.ToString())
+                                         "Letter_AhkamTejarat_" + _caseId?.ToString() + "_" + _personId?.ToString())
         End Select
     End Sub
 

@@ -19,9 +19,11 @@ Public Class SearchCaseView
     Dim fulllist As IEnumerable(Of CaseDto)
     ''' <summary>
     ''' Holds the last search or filter result, replaced whole by each run. Both the Excel export
-    ''' and the SMS copy read it, so they follow whichever of the two finished last.
+    ''' and the SMS copy read it, so they follow the newest run; an older run that finishes later
+    ''' is dropped by its run number.
     ''' </summary>
     Dim list As IEnumerable(Of CaseDto)
+    Dim runNo As Integer
 
     ' LoadJobs - مدیریت لاک
     Private Sub LoadJobs()
@@ -712,14 +714,18 @@ Public Class SearchCaseView
         txtCount.Text = ""
         ' Old results are removed at once, so they are not shown while the query runs.
         lstResults.ItemsSource = Nothing
+        runNo += 1
+        Dim run As Integer = runNo
         ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
-                    ' Assigned on the pool thread. The UI reads it only inside the dispatched
-                    ' callback.
-                    list = CoreData.SearchCases(query)
+                    ' Fetched on the pool thread and assigned on the UI thread, so an export
+                    ' never sees the list change under it.
+                    Dim found = CoreData.SearchCases(query)
                     Dispatcher.BeginInvoke(
                         New Action(Sub()
+                                       If run <> runNo Then Return
+                                       list = found
                                        lstResults.ItemsSource = list
                                        If list IsNot Nothing AndAlso list.Count > 0 Then
                                            txtEmpty.Visibility = Windows.Visibility.Collapsed
@@ -982,12 +988,16 @@ Public Class SearchCaseView
         req.OrderBy = CType(cmbOrderBy.SelectedValue, String)
 
         lstResults.ItemsSource = Nothing
+        runNo += 1
+        Dim run As Integer = runNo
         ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
-                    list = CoreData.FilterCases(req)
+                    Dim found = CoreData.FilterCases(req)
                     Dispatcher.BeginInvoke(
                         New Action(Sub()
+                                       If run <> runNo Then Return
+                                       list = found
                                        If list IsNot Nothing Then
                                            lstResults.ItemsSource = list
                                        Else

@@ -12,6 +12,8 @@ Public Class SearchLetterView
     ''' on the UI thread.
     ''' </summary>
     Private list As IEnumerable(Of LetterDto)
+    ' Each search or filter takes the next number; a result whose number is no longer the newest is dropped.
+    Private runNo As Integer
     Public Sub New(Optional LetterId As Integer? = Nothing)
         ' This call is required by the designer.
         InitializeComponent()
@@ -73,11 +75,15 @@ Public Class SearchLetterView
         ' Old results are cleared before the background query, so stale rows are not shown while
         ' waiting.
         lstResults.ItemsSource = Nothing
+        runNo += 1
+        Dim run As Integer = runNo
         ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
-                    list = CoreData.SearchLetters(text)
+                    Dim found = CoreData.SearchLetters(text)
                     Dispatcher.BeginInvoke(Sub()
+                                               If run <> runNo Then Return
+                                               list = found
                                                lstResults.ItemsSource = list
                                                If list IsNot Nothing AndAlso list.Count > 0 Then
                                                    txtEmpty.Visibility = Visibility.Collapsed
@@ -120,11 +126,15 @@ Public Class SearchLetterView
         req.FromDate = txtFromDate.Text
         req.ToDate = txtToDate.Text
 
+        runNo += 1
+        Dim run As Integer = runNo
         ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
-                    list = CoreData.FilterLetters(req)
+                    Dim found = CoreData.FilterLetters(req)
                     Dispatcher.BeginInvoke(Sub()
+                                               If run <> runNo Then Return
+                                               list = found
                                                lstResults.ItemsSource = list
                                                If list IsNot Nothing AndAlso list.Count > 0 Then
                                                    txtEmpty.Visibility = Visibility.Collapsed

@@ -39,6 +39,8 @@ Public Class test
                             Dim username = key.GetValue("username")
                             Dim password = key.GetValue("password")
                             Dim datapath = key.GetValue("datapath")
+                            If username IsNot Nothing Then txtUser.Text = username.ToString()
+                            If password IsNot Nothing Then txtPass.Password = password.ToString()
                             ' A missing datapath value becomes an empty string, which then
                             ' overwrites the saved path.
                             AppConfig.DataPath = If(datapath Is Nothing, String.Empty, datapath.ToString())
