@@ -422,7 +422,8 @@ Partial Public Class CaseView
 Handles txtBirthDate.TextChanged, txtActionDate.TextChanged, txtIssueDate.TextChanged, txtExpiryDate.TextChanged, txtEntryDate.TextChanged
 
         Dim tb = DirectCast(sender, TextBox)
-        Dim caret = tb.SelectionStart
+        ' The caret is counted in digits, so slashes already in the box are not counted twice.
+        Dim caret = tb.Text.Substring(0, tb.SelectionStart).Count(AddressOf Char.IsDigit)
 
         ' فقط عدد
         Dim raw = ""

@@ -156,6 +156,7 @@ Partial Public Class CaseView
 														 ' elements.
 														 Dim icon As Byte() = New Byte(CInt(resource.Stream.Length - 1)) {}
 														 resource.Stream.Read(icon, 0, icon.Length)
+														 resource.Stream.Dispose()
 														 Dispatcher.BeginInvoke(Sub()
 																					If IsLoaded Then
 																						AddImageToGallery(icon, fileName)

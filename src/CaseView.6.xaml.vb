@@ -139,9 +139,9 @@ Partial Public Class CaseView
                         .Debit = debit,
                         .Credit = credit,
                         .UserName = userName}
-                    ' CoreData.SaveLedger returns the debt balance after the save. It is stored in
-                    ' a field that the dispatcher callback reads later.
-                    _debtBalance = CoreData.SaveLedger(_ledgerDto)
+                    ' CoreData.SaveLedger returns the debt balance after the save. The dispatcher
+                    ' callback stores this save's own balance in the field.
+                    Dim balance = CoreData.SaveLedger(_ledgerDto)
 
                     ' WPF controls may only be touched on the UI thread, so all form updates are
                     ' posted through the Dispatcher.
@@ -150,6 +150,7 @@ Partial Public Class CaseView
                             Sub()
                                 ' The inputs are cleared only after a successful save, so a failed
                                 ' save leaves them filled for another try.
+                                _debtBalance = balance
                                 _LedgerId = Nothing
                                 cmbDescription.Text = ""
                                 txtamount.Text = ""
@@ -184,11 +185,12 @@ Partial Public Class CaseView
                     ' The delete returns the new balance the same way SaveLedger does. The UI
                     ' steps that follow are the same as for a save, except that the entry date is
                     ' also cleared.
-                    _debtBalance = CoreData.DeleteLedger(ledgerId)
+                    Dim balance = CoreData.DeleteLedger(ledgerId)
 
                     Me.Dispatcher.BeginInvoke(
                         New Action(
                             Sub()
+                                _debtBalance = balance
                                 _LedgerId = Nothing
                                 txtEntryDate.Text = ""
                                 cmbDescription.Text = ""

@@ -17,13 +17,15 @@ Public Class FirewallHelper
                 .CreateNoWindow = True
             }
 
-            Dim proc As New Process() With {
+            Dim output As String
+            Using proc As New Process() With {
                 .StartInfo = psi
             }
 
-            proc.Start()
-            Dim output As String = proc.StandardOutput.ReadToEnd()
-            proc.WaitForExit()
+                proc.Start()
+                output = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+            End Using
 
             If String.IsNullOrEmpty(output) Then Return False
 
@@ -94,15 +96,16 @@ Public Class FirewallHelper
                 .CreateNoWindow = True
             }
 
-            Dim proc As New Process() With {
+            Using proc As New Process() With {
                 .StartInfo = psi
             }
 
-            proc.Start()
-            proc.WaitForExit()
+                proc.Start()
+                proc.WaitForExit()
 
-            ' netsh returns 0 when the rule was added.
-            Return proc.ExitCode = 0
+                ' netsh returns 0 when the rule was added.
+                Return proc.ExitCode = 0
+            End Using
         Catch ex As Exception
             Logger.Log("Firewall Error", ex)
             Return False

@@ -1000,6 +1000,9 @@ End Sub)
         End Try
 
         '-- Save in background --
+        ' The button stays disabled until the save ends, so a second click cannot insert the new
+        ' letter twice.
+        btnSave.IsEnabled = False
         ThreadPool.QueueUserWorkItem(
             Sub()
                 Try
@@ -1027,6 +1030,8 @@ End Sub)
                                                       "خطا", MessageBoxButton.OK, MessageBoxImage.Error)
                                               End Sub)
 
+                Finally
+                    Me.Dispatcher.BeginInvoke(Sub() btnSave.IsEnabled = True)
                 End Try
             End Sub)
 
@@ -1054,6 +1059,7 @@ End Sub)
     End Sub
 
     Private Sub LetterSendToWord(print As Boolean)
+        Dim objWord As Object = Nothing
         Try
 
             ' The fallback is written back into _template, not just into a local, so the next save
@@ -1094,7 +1100,7 @@ End Sub)
             End If
             '-----------------
 
-            Dim objWord = CreateObject("Word.Application")
+            objWord = CreateObject("Word.Application")
             ' Documents.Add creates a new document based on the template, leaving the template
             ' file itself unchanged.
             Dim objDoc = objWord.Documents.add(templatePath)
@@ -1105,6 +1111,7 @@ End Sub)
                 ' The case is looked up from the CaseId held in LetterData, so it is the case from
                 ' the last load or save.
                 Dim cs = CoreData.GetCase(LetterData.CaseId)
+                If cs Is Nothing Then Throw New Exception("اطلاعات پرونده پیدا نشد")
 
                 ' Partner info — "تقاضای استفاده از تسهیلات بانکی و مشارکت مدنی با"
                 Dim partnerLine As String = ""
@@ -1156,6 +1163,7 @@ End Sub)
 
             ElseIf _template = "ejare.doc" Then
                 Dim cs = CoreData.GetCase(LetterData.CaseId)
+                If cs Is Nothing Then Throw New Exception("اطلاعات پرونده پیدا نشد")
                 SetBookmark(bck, "nam", cs.FirstName & " " & cs.LastName)
                 SetBookmark(bck, "namped", cs.FatherName)
                 SetBookmark(bck, "shenas", cs.Ssn)
@@ -1225,6 +1233,12 @@ End Sub)
             If print Then objWord.PrintOut()
 
         Catch ex As Exception
+            ' A Word instance still hidden is closed with its document unsaved; one already shown
+            ' stays open for the user.
+            Try
+                If objWord IsNot Nothing AndAlso Not objWord.Visible Then objWord.Quit(False)
+            Catch
+            End Try
             MessageBox.Show("ارسال اطلاعات به ورد با خطا مواجه شد" & vbCrLf & ex.Message,
                           "خطا", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try

@@ -401,7 +401,8 @@ Public Class PersonView
     ''' </summary>
     Private Sub txtBirthDate_TextChanged(sender As Object, e As TextChangedEventArgs) Handles txtBirthDate.TextChanged
         Dim tb = DirectCast(sender, TextBox)
-        Dim selStart = tb.SelectionStart
+        ' The caret is counted in digits, so slashes already in the box are not counted twice.
+        Dim selStart = tb.Text.Substring(0, tb.SelectionStart).Count(AddressOf Char.IsDigit)
 
         ' Get only digits
         Dim digitsOnly As String = ""

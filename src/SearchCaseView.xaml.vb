@@ -884,7 +884,8 @@ Public Class SearchCaseView
     ' اضافه شدن یک اسلش در مرحله ی دوم 7 رقم 1402/01/
     Private Sub txtFromDate_TextChanged(ByVal sender As Object, ByVal e As TextChangedEventArgs) Handles txtToDate.TextChanged, txtFromDate.TextChanged
         Dim tb = DirectCast(sender, TextBox)
-        Dim pos As Integer = tb.SelectionStart
+        ' The caret is counted in digits, so slashes already in the box are not counted twice.
+        Dim pos As Integer = tb.Text.Substring(0, tb.SelectionStart).Count(AddressOf Char.IsDigit)
 
         ' فقط ارقام
         Dim digits As String = ""
@@ -909,7 +910,7 @@ Public Class SearchCaseView
         ' این کار خیلی مهم است که جابجائی مکاننما به بعضی از اسلش ها در جستجو نیفتد و آن را هم پرش بدهد
         If formatted <> tb.Text Then
             ' The offset counts the slashes inserted before the caret. Typing a fifth digit into
-            ' "1402" gives caret 5 and offset 1, so the caret lands at 6, after "1402/5".
+            ' "1402" gives 5 digits and offset 1, so the caret lands at 6, after "1402/5".
             Dim posOffset As Integer = (If(pos <= 4, 0, If(pos <= 6, 1, 2)))
             tb.Text = formatted
             tb.SelectionStart = pos + posOffset
@@ -1095,6 +1096,8 @@ Public Class SearchCaseView
             MessageBox.Show("تعداد " & count.ToString() & " شماره تلفن در حافظه موقت ذخیره شد" & vbCrLf & "برای استفاده از این شماره ها وارد سامانه پیام کوتاه شوید" & vbCrLf & "را فشار دهید Ctrl+V سپس در داخل کادر گیرندگان کلیدهای", "توجه", MessageBoxButton.OK, MessageBoxImage.Information)
 
         Catch ex As Exception
+            Logger.Log("CopyMobiles Error : ", ex)
+            MessageBox.Show("کپی شماره ها در حافظه موقت با خطا مواجه شد" & vbCrLf & ex.Message, "خطا", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 

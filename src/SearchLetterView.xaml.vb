@@ -205,7 +205,8 @@ Public Class SearchLetterView
 
     Private Sub txtFromDate_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles txtFromDate.TextChanged, txtToDate.TextChanged
         Dim textBox As System.Windows.Controls.TextBox = CType(sender, TextBox)
-        Dim caretPosition As Integer = textBox.SelectionStart
+        ' The caret is counted in digits, so slashes already in the box are not counted twice.
+        Dim caretPosition As Integer = textBox.Text.Substring(0, textBox.SelectionStart).Count(AddressOf Char.IsDigit)
         ' Retirer tous les caractères non numériques du texte saisi dans le textbox pour getter une string ou il y'a que des chiffres
         Dim cleanText As String = ""
         For Each c As Char In textBox.Text

@@ -125,14 +125,14 @@ Public Class SettingView
     ''' </summary>
     Private Sub BtnSave_Click_1(sender As Object, e As RoutedEventArgs) Handles BtnSave.Click
         Try
+            ' Convert.ToInt32 throws on empty, non-numeric or out-of-range text. It runs first, so
+            ' then nothing reaches AppConfig or Application.Settings.
+            Dim port As Integer = Convert.ToInt32(txtTcpPort.Text)
             'Save Data Path
             AppConfig.AppMode = CType(cmbMode.SelectedValue, ApplicationMode)
             AppConfig.DataPath = txtDataPath.Text
             AppConfig.TcpHost = txtTcpHost.Text
-            ' Convert.ToInt32 throws on empty, non-numeric or out-of-range text. AppMode, DataPath
-            ' and TcpHost are already set in AppConfig by then, but nothing reaches
-            ' Application.Settings.
-            AppConfig.TcpPort = Convert.ToInt32(txtTcpPort.Text)
+            AppConfig.TcpPort = port
             AppConfig.AvatarWidth = CType(cmbAvatarSize.SelectedValue, Integer)
             AppConfig.AvatarQuality = CInt(sldAvatarQuality.Value)
             AppConfig.StatementFooterText = txtStatementFooter.Text
@@ -159,6 +159,7 @@ Public Class SettingView
 
             MessageBox.Show("ذخیره تنظیمات با موفقیت انجام شد", "", MessageBoxButton.OK, MessageBoxImage.Information)
         Catch ex As Exception
+            Logger.Log("SaveSettings Error : ", ex)
             MessageBox.Show("ذخیره تنظیمات با خطا مواجه شد", "خطا", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub

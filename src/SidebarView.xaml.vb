@@ -49,11 +49,11 @@ Partial Public Class SidebarView
 
     Private Sub SidebarView_Loaded(sender As Object, e As Windows.RoutedEventArgs)
         Dim firstChar As String = ""
-        If Not String.IsNullOrEmpty(AppSession.FirstName) Then
+        If Not String.IsNullOrWhiteSpace(AppSession.FirstName) Then
             ' The first-name initial wins; the last-name initial is used only when FirstName is
-            ' null or empty.
+            ' null, empty or blank.
             firstChar = AppSession.FirstName.Trim.Substring(0, 1)
-        ElseIf Not String.IsNullOrEmpty(AppSession.LastName) Then
+        ElseIf Not String.IsNullOrWhiteSpace(AppSession.LastName) Then
             firstChar = AppSession.LastName.Trim.Substring(0, 1)
         End If
         txtFirstChar.Text = firstChar

@@ -108,7 +108,7 @@ Public NotInheritable Class SyncManager
                 Dim request = New With {.unionId = AppSession.UnionId, .data = list}
                 Dim json = serializer.Serialize(request)
 
-                Dim result = http.SendRequest("http://sync.example/casesync", "POST", json, 30)
+                Dim result = http.SendRequest("https://sync.example/casesync", "POST", json, 30)
 
                 ' Stop if server failure OR explicit false
                 If result Is Nothing OrElse result.Success = False Then
@@ -124,7 +124,8 @@ Public NotInheritable Class SyncManager
 
             End While
 
-        Catch
+        Catch ex As Exception
+            Logger.Log("CaseSync Error : ", ex)
         End Try
 
 

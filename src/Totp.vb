@@ -7,7 +7,7 @@ Public Class Totp
 
         ' Uses 30-second steps since the Unix epoch, based on the machine's UTC clock rather than
         ' ServerClock.
-        Dim epoch As Long = CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalSeconds) \ 30
+        Dim epoch As Long = CLng(Math.Floor((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalSeconds)) \ 30
         Dim counter = BitConverter.GetBytes(epoch)
 
         ' The 8-byte counter is hashed in big-endian order.
