@@ -385,7 +385,7 @@ Public Class TCPServer
                 Loop
             End Using
         Catch ex As Exception
-            If running Then Logger.Log(ex)
+            Logger.Log(ex)
         Finally
             SyncLock clients
                 clients.Remove(client)
