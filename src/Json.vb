@@ -2,18 +2,19 @@ Imports System.Web.Script.Serialization
 Imports System.Data
 
 ''' <summary>
-''' Thin wrapper over JavaScriptSerializer with default settings. Each call builds its own
-''' serializer, so nothing is shared between calls.
+''' Thin wrapper over JavaScriptSerializer with default settings, except that Serialize and
+''' Deserialize take JSON of any length (a file sent as base64 may pass the default 2 MB). Each call
+''' builds its own serializer, so nothing is shared between calls.
 ''' </summary>
 Public Class Json
 
 #Region "Json Serialize and Deserialize"
     Public Shared Function Serialize(ByVal obj As Object) As String
-        Dim serializer As JavaScriptSerializer = New JavaScriptSerializer()
+        Dim serializer As JavaScriptSerializer = New JavaScriptSerializer() With {.MaxJsonLength = Integer.MaxValue}
         Return serializer.Serialize(obj)
     End Function
     Public Shared Function Deserialize(Of T)(ByVal json As String) As T
-        Dim serializer As JavaScriptSerializer = New JavaScriptSerializer()
+        Dim serializer As JavaScriptSerializer = New JavaScriptSerializer() With {.MaxJsonLength = Integer.MaxValue}
         Return serializer.Deserialize(Of T)(json)
     End Function
 #End Region

@@ -240,6 +240,8 @@ Public Class PersonView
                                              _nationalId = personData.NationalId
 
                                              Me.Dispatcher.BeginInvoke(Sub()
+                                                                           ' The saved role is part of the person's key, so it is locked as for an opened person.
+                                                                           cmbRoleType.IsEnabled = False
                                                                            MessageBox.Show("عملیات ذخیره سازی اطلاعات با موفقیت انجام شد", "", MessageBoxButton.OK,
                                                                                            MessageBoxImage.Information)
                                                                            BtnSave.IsEnabled = True

@@ -148,6 +148,10 @@ Public Class SearchCaseView
                         value = FixInput.FuelType(value)
                     End If
 
+                    If propInfo.Name = "SubsidyType" Then
+                        value = FixInput.SubsidyType(value)
+                    End If
+
                     If propInfo.Name = "PlateType" Then
                         value = FixInput.PlateType(value)
                     End If
@@ -970,9 +974,9 @@ Public Class SearchCaseView
             req.DebtBalance = CType(Nothing, Integer?)
         Else
             Dim tryVal As Integer
-            ' A value that does not parse or does not fit an Integer sends no debt filter instead
-            ' of raising an error.
-            If Integer.TryParse(debtText, tryVal) Then
+            ' Its digits are read in any script, as the Persian keyboard types them. A value with no
+            ' digits, or too large for an Integer, sends no debt filter instead of raising an error.
+            If Integer.TryParse(FixInput.DigitsOnly(debtText), tryVal) Then
                 req.DebtBalance = tryVal
             Else
                 req.DebtBalance = CType(Nothing, Integer?)

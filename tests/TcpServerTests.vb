@@ -97,6 +97,10 @@ Public Class TcpServerTests
         Assert.Empty(client.GetImage("madarek\missing.jpg"))
         Assert.True(client.DeleteFile("madarek\1001.jpg"))
         Assert.False(client.DeleteFile("madarek\1001.jpg"))
+        Dim large(2000000) As Byte
+        large(2000000) = 7
+        Assert.Equal("1001.pdf", client.SaveFile("madarek", "1001.pdf", large))
+        Assert.Equal(large, client.GetImage("madarek\1001.pdf"))
     End Sub
 
     <Fact>
