@@ -1,8 +1,6 @@
 Imports System.Data.OleDb
 Imports System.IO
 
-#Region "Not Updated"
-
 ''' <summary>
 ''' Access-backed data provider. Every public member opens its own connection and runs under DbLock.
 ''' Database members log failures and rethrow them wrapped with a Persian message. GetImage,
@@ -2679,5 +2677,3 @@ ORDER BY id"
 #End Region
 
 End Class
-
-#End Region
