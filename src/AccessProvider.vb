@@ -19,7 +19,7 @@ Public Class AccessProvider
     ''' </summary>
     Private Shared ReadOnly DbLock As New Object()
 
-#Region "Dashobard Api"
+#Region "Dashboard Api"
 
 #Region "LicenseStatistics"
 
