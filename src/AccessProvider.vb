@@ -1185,7 +1185,7 @@ FROM table1 WHERE 1=1"
                         cmd = New OleDbCommand(sql, conn)
                     Else
 
-                        Dim CodeMeliSamParentheses As Object
+                        Dim existingId As Object
                         ' Duplicate guard for inserts only. A case with the same national id, job
                         ' code and action date returns Success False with the existing id in Data
                         ' and inserts nothing. The guard uses the ActionDate passed in, while the
@@ -1195,13 +1195,13 @@ FROM table1 WHERE 1=1"
                             CmdExistsCodeMeliSam.Parameters.AddWithValue("", FixInput.DigitsOnly(data.NationalId))
                             CmdExistsCodeMeliSam.Parameters.AddWithValue("", FixInput.DigitsOnly(data.JobCode))
                             CmdExistsCodeMeliSam.Parameters.AddWithValue("", FixInput.DateOnly(data.ActionDate))
-                            CodeMeliSamParentheses = CmdExistsCodeMeliSam.ExecuteScalar()
+                            existingId = CmdExistsCodeMeliSam.ExecuteScalar()
                         End Using
 
-                        If Not CodeMeliSamParentheses Is Nothing AndAlso Not IsDBNull(CodeMeliSamParentheses) Then
+                        If Not existingId Is Nothing AndAlso Not IsDBNull(existingId) Then
                             Return New ApiResponseDto(Of Integer) With {
                             .Success = False,
-                            .Data = Convert.ToInt32(CodeMeliSamParentheses),
+                            .Data = Convert.ToInt32(existingId),
                             .ErrorMessage = "پرونده مشابه قبلاً ثبت شده است"
                         }
                         End If
