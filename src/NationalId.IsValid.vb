@@ -35,23 +35,23 @@ Partial Public Class NationalId
 
 		Const MinIndex As Integer = 0
 		Const MaxIndex As Integer = 8
-		Dim num0 As Integer = 0
+		Dim sum As Integer = 0
 		' The first nine digits get weights 10 down to 2. For 0013542419 the sum is 101, and 101
 		' mod 11 is 2.
 		For p As Integer = MinIndex To MaxIndex
-			num0 += CInt(nationalCode.Substring(p, 1)) * (10 - p)
+			sum += CInt(nationalCode.Substring(p, 1)) * (10 - p)
 		Next
 
-		Dim num1 As Integer = num0 Mod 11
-		Dim num3 As Integer = CInt(nationalCode.Substring(9, 1))
+		Dim remainder As Integer = sum Mod 11
+		Dim checkDigit As Integer = CInt(nationalCode.Substring(9, 1))
 
 		' A remainder of 0 or 1 is itself the check digit. Otherwise the check digit is 11 minus
 		' the remainder, so 2 needs 9 and 0013542419 is valid.
-		If num1 < 2 Then
-			Return num3 = num1
+		If remainder < 2 Then
+			Return checkDigit = remainder
 		End If
 
-		Return num3 = (11 - num1)
+		Return checkDigit = (11 - remainder)
 	End Function
 
 End Class
