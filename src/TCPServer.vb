@@ -280,16 +280,16 @@ Public Class TCPServer
                                     SendJson(stream, response)
                                 Case "DELETE_LEDGER"
                                     Dim ledgerId = Json.Deserialize(Of Integer)(Json.Serialize(req.Data))
-                                    Dim effectedRows = _provider.DeleteLedger(ledgerId)
+                                    Dim affectedRows = _provider.DeleteLedger(ledgerId)
                                     Dim response As New ApiResponseDto(Of Integer) With {
                                         .Success = True,
-                                        .Data = effectedRows,
+                                        .Data = affectedRows,
                                         .ErrorMessage = Nothing
                                     }
                                     SendJson(stream, response)
                                 Case "GET_CASE_PERSON"
-                                    Dim req2 = Json.Deserialize(Of PersonRequestDto)(Json.Serialize(req.Data))
-                                    Dim person = _provider.GetCasePerson(req2.caseId.GetValueOrDefault(), req2.personId.GetValueOrDefault(), req2.roleType.GetValueOrDefault())
+                                    Dim personReq = Json.Deserialize(Of PersonRequestDto)(Json.Serialize(req.Data))
+                                    Dim person = _provider.GetCasePerson(personReq.caseId.GetValueOrDefault(), personReq.personId.GetValueOrDefault(), personReq.roleType.GetValueOrDefault())
                                     Dim response As New ApiResponseDto(Of PersonDto) With {
                                         .Success = True,
                                         .Data = person,
@@ -316,10 +316,10 @@ Public Class TCPServer
                                     SendJson(stream, response)
                                 Case "DELETE_CASE_PERSON"
                                     Dim personDeleteReq As PersonDto = Json.Deserialize(Of PersonDto)(Json.Serialize(req.Data))
-                                    Dim personId = CoreData.DeleteCasePerson(personDeleteReq.CaseId.GetValueOrDefault(), personDeleteReq.PersonId.GetValueOrDefault(), personDeleteReq.RoleType.GetValueOrDefault())
+                                    Dim affectedRows = CoreData.DeleteCasePerson(personDeleteReq.CaseId.GetValueOrDefault(), personDeleteReq.PersonId.GetValueOrDefault(), personDeleteReq.RoleType.GetValueOrDefault())
                                     Dim response As New ApiResponseDto(Of Integer) With {
                                         .Success = True,
-                                        .Data = personId,
+                                        .Data = affectedRows,
                                         .ErrorMessage = Nothing
                                     }
                                     SendJson(stream, response)
