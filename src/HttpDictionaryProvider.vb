@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 
-Public Class HttpProvider2
+Public Class HttpDictionaryProvider
 
     ''' <summary>
     ''' The keys success, statusCode, content and error are always present. errorMessage,
