@@ -78,7 +78,6 @@ Public Class HttpDictionaryProvider
 
         Catch ex As Exception
             result("error") = "UNKNOWN_ERROR"
-            result("error") = "UNKNOWN_ERROR"
             result("errorMessage") = ex.Message
             result("errorType") = ex.GetType().FullName
 
