@@ -41,7 +41,7 @@ Public Class AppSettings
     Public Property StatementFooterText As String = "همکار گرامی" & vbCrLf &
             "حق عضویت اعضا، نقش مهمی در تأمین هزینه‌های جاری و ارائه خدمات مؤثر اتحادیه دارد. خواهشمند است با پرداخت به‌موقع حق عضویت، ما را در خدمت‌رسانی بهتر و حفظ منافع صنف همراهی فرمایید." & vbCrLf &
             "پیشاپیش از همکاری شما سپاسگزاریم."
-    Public Shared Function Load1() As AppSettings
+    Public Shared Function LoadIfExists() As AppSettings
         If IO.File.Exists(FilePath) Then
             Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(AppSettings))
             Using fs As New IO.FileStream(FilePath, IO.FileMode.Open)
@@ -68,7 +68,7 @@ Public Class AppSettings
         End Try
 
     End Function
-    Public Sub Save1()
+    Public Sub SaveInPlace()
         ' ایجاد پوشه اگر وجود ندارد
         Dim directoryPath As String = IO.Path.GetDirectoryName(FilePath)
         If Not IO.Directory.Exists(directoryPath) Then
