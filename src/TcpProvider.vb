@@ -578,9 +578,9 @@ Public Class TcpProvider
                     Dim responseText = sb.ToString()
                     ' Only the text before the first LF is returned, and anything after it is
                     ' dropped. A reply must fit on one line, or it is cut at its first line break.
-                    Dim firstLine = responseText.IndexOf(vbLf)
-                    If firstLine >= 0 Then
-                        Return responseText.Substring(0, firstLine)
+                    Dim lineEnd = responseText.IndexOf(vbLf)
+                    If lineEnd >= 0 Then
+                        Return responseText.Substring(0, lineEnd)
                     Else
                         Return responseText
                     End If
