@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 
-Public Class HttpProvider2
+Public Class HttpDictionaryProvider
 
     ''' <summary>
     ''' The keys success, statusCode, content and error are always present. errorMessage,
@@ -77,7 +77,6 @@ Public Class HttpProvider2
             End If
 
         Catch ex As Exception
-            result("error") = "UNKNOWN_ERROR"
             result("error") = "UNKNOWN_ERROR"
             result("errorMessage") = ex.Message
             result("errorType") = ex.GetType().FullName
