@@ -3,8 +3,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports Lorlavo.Models
-Imports Lorlavo.Infrastructure
 Imports System.Threading
 Imports System.Text
 
