@@ -5,11 +5,10 @@ Partial Public Class CaseView
     Inherits UserControl
 
 #Region "Letters Processing"
-    Private Function GetCaseLetters(ByVal ejrointro2 As String, ByVal introRahandaz2 As String, ByVal _LetteringGender As String, ByVal _forwhom As String) As Dictionary(Of String, Func(Of UserControl))
+    Private Function GetCaseLetters(ByVal personTitle As String, ByVal companyText As String, ByVal partnerText As String, ByVal licenseTitle As String) As Dictionary(Of String, Func(Of UserControl))
 
         ' Every factory below captures these values. VB's & treats a Nothing string as empty, so a
         ' missing caseData field leaves a gap in the text rather than throwing.
-        Dim _introText As String = ejrointro2
 
         ' The case id reaches this letter through txtCaseId and PicName, not through the
         ' constructor, which is given Nothing.
@@ -24,7 +23,7 @@ Partial Public Class CaseView
                 _letterMother.cmbCorrespondent.Text = "مدیریت محترم آموزش و آزمون اتاق اصناف"
                 _letterMother.txtSubject.Text = "معرفی"
                 _letterMother.txtContent.Text =
-                        "احتراما بدینوسیله " & _introText & " " & caseData.FirstName & " " & caseData.LastName & " فرزند " &
+                        "احتراما بدینوسیله " & personTitle & " " & caseData.FirstName & " " & caseData.LastName & " فرزند " &
                         caseData.FatherName &
                         " به شماره شناسنامه " & caseData.Ssn & " صادره از " & caseData.BirthPlace & " متولد " &
                         caseData.BirthDate &
@@ -47,12 +46,12 @@ Partial Public Class CaseView
 
                 _letterHokm.cmbCorrespondent.Text = ""
                 _letterHokm.txtSubject.Text = "گواهی در دست اقدام"
-                ' No separator is placed between introRahandaz2 and _introText, or before
-                ' _LetteringGender. Any spacing has to come with those arguments.
-                _letterHokm.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & introRahandaz2 & _introText &
+                ' No separator is placed between companyText and personTitle, or before
+                ' partnerText. Any spacing has to come with those arguments.
+                _letterHokm.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & companyText & personTitle &
                     " " &
-                    caseData.FirstName & " " & caseData.LastName & " به کد ملی " & caseData.NationalId & _LetteringGender &
-                    " متقاضی اخذ/تمدید پروانه کسب " & _forwhom & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.FirstName & " " & caseData.LastName & " به کد ملی " & caseData.NationalId & partnerText &
+                    " متقاضی اخذ/تمدید پروانه کسب " & licenseTitle & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " می باشند که درخواست ایشان در سامانه در دست اقدام می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد." &
@@ -72,8 +71,8 @@ Partial Public Class CaseView
                 _letterAsalat.txtSubject.Text = "گواهی اصالت پروانه کسب"
                 _letterAsalat.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند اصالت پروانه کسب با شناسه صنفی " &
                     caseData.Barcode & " تاریخ صدور " &
-                    caseData.IssueDate & " بنام " & introRahandaz2 & _introText & " " & caseData.FirstName & " " & caseData.LastName &
-                    " به کد ملی " & caseData.NationalId & _LetteringGender & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.IssueDate & " بنام " & companyText & personTitle & " " & caseData.FirstName & " " & caseData.LastName &
+                    " به کد ملی " & caseData.NationalId & partnerText & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " مورد تایید این اتحادیه می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
@@ -92,8 +91,8 @@ Partial Public Class CaseView
                 _letterEbtal.txtSubject.Text = "گواهی ابطال پروانه کسب"
                 _letterEbtal.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند  پروانه کسب با شناسه صنفی " &
                     caseData.Barcode & " تاریخ صدور " &
-                    caseData.IssueDate & " بنام " & introRahandaz2 & _introText & " " & caseData.FirstName & " " & caseData.LastName &
-                    " به کد ملی " & caseData.NationalId & _LetteringGender & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.IssueDate & " بنام " & companyText & personTitle & " " & caseData.FirstName & " " & caseData.LastName &
+                    " به کد ملی " & caseData.NationalId & partnerText & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " بنا به درخواست صاحب پروانه ابطال و از این اتحادیه تسویه حساب گردید، " &
@@ -111,7 +110,7 @@ Partial Public Class CaseView
 
                 _letterejare.cmbCorrespondent.Text = "دفاتر اسناد رسمی"
                 _letterejare.txtSubject.Text = "تعهد نامه اجاره نامه عادی"
-                _letterejare.txtContent.Text = "تعهد نامه اجاره نامه عادی " & _introText & " " & caseData.FirstName & " " & caseData.LastName
+                _letterejare.txtContent.Text = "تعهد نامه اجاره نامه عادی " & personTitle & " " & caseData.FirstName & " " & caseData.LastName
                 Return _letterejare
             End Function
 
