@@ -12,17 +12,17 @@ Partial Public Class CaseView
 
         ' The case id reaches this letter through txtCaseId and PicName, not through the
         ' constructor, which is given Nothing.
-        Dim _createLetterMother As Func(Of UserControl) =
+        Dim createExamIntroLetter As Func(Of UserControl) =
             Function()
-                Dim _letterMother As New LetterView(Nothing)
+                Dim letter As New LetterView(Nothing)
 
-                _letterMother.txtCaseId.Text = _caseId.ToString
-                _letterMother.PicName = _caseId.ToString
-                _letterMother.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterMother.cmbCorrespondent.Text = "مدیریت محترم آموزش و آزمون اتاق اصناف"
-                _letterMother.txtSubject.Text = "معرفی"
-                _letterMother.txtContent.Text =
+                letter.cmbCorrespondent.Text = "مدیریت محترم آموزش و آزمون اتاق اصناف"
+                letter.txtSubject.Text = "معرفی"
+                letter.txtContent.Text =
                         "احتراما بدینوسیله " & personTitle & " " & caseData.FirstName & " " & caseData.LastName & " فرزند " &
                         caseData.FatherName &
                         " به شماره شناسنامه " & caseData.Ssn & " صادره از " & caseData.BirthPlace & " متولد " &
@@ -33,22 +33,22 @@ Partial Public Class CaseView
                         "فیش واریزی به مبلغ 9000000 ریال به شماره حساب 1234567890123 بانک ملی " & vbNewLine &
                         "زمان و مکان : " & vbNewLine &
                         "روزهای شنبه تا سه شنبه از ساعت 13 خیابان نمونه ساختمان شماره 1"
-                Return _letterMother
+                Return letter
             End Function
 
-        Dim _createLetterHokm As Func(Of UserControl) =
+        Dim createInProgressLetter As Func(Of UserControl) =
             Function()
-                Dim _letterHokm As New LetterView
+                Dim letter As New LetterView
 
-                _letterHokm.txtCaseId.Text = _caseId.ToString
-                _letterHokm.PicName = _caseId.ToString
-                _letterHokm.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterHokm.cmbCorrespondent.Text = ""
-                _letterHokm.txtSubject.Text = "گواهی در دست اقدام"
+                letter.cmbCorrespondent.Text = ""
+                letter.txtSubject.Text = "گواهی در دست اقدام"
                 ' No separator is placed between companyText and personTitle, or before
                 ' partnerText. Any spacing has to come with those arguments.
-                _letterHokm.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & companyText & personTitle &
+                letter.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & companyText & personTitle &
                     " " &
                     caseData.FirstName & " " & caseData.LastName & " به کد ملی " & caseData.NationalId & partnerText &
                     " متقاضی اخذ/تمدید پروانه کسب " & licenseTitle & " در رسته " & caseData.JobName & " با کد شغلی " &
@@ -56,40 +56,40 @@ Partial Public Class CaseView
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " می باشند که درخواست ایشان در سامانه در دست اقدام می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد." &
                     "شایان ذکر است مدت اعتبار این گواهی یک ماه می باشد."
-                Return _letterHokm
+                Return letter
             End Function
 
-        Dim _createLetterAsalat As Func(Of UserControl) =
+        Dim createAuthenticityLetter As Func(Of UserControl) =
             Function()
-                Dim _letterAsalat As New LetterView
+                Dim letter As New LetterView
 
-                _letterAsalat.txtCaseId.Text = _caseId.ToString
-                _letterAsalat.PicName = _caseId.ToString
-                _letterAsalat.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterAsalat.cmbCorrespondent.Text = ""
-                _letterAsalat.txtSubject.Text = "گواهی اصالت پروانه کسب"
-                _letterAsalat.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند اصالت پروانه کسب با شناسه صنفی " &
+                letter.cmbCorrespondent.Text = ""
+                letter.txtSubject.Text = "گواهی اصالت پروانه کسب"
+                letter.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند اصالت پروانه کسب با شناسه صنفی " &
                     caseData.Barcode & " تاریخ صدور " &
                     caseData.IssueDate & " بنام " & companyText & personTitle & " " & caseData.FirstName & " " & caseData.LastName &
                     " به کد ملی " & caseData.NationalId & partnerText & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " مورد تایید این اتحادیه می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
-                Return _letterAsalat
+                Return letter
             End Function
 
-        Dim _createLetterEbtal As Func(Of UserControl) =
+        Dim createCancellationLetter As Func(Of UserControl) =
             Function()
-                Dim _letterEbtal As New LetterView
+                Dim letter As New LetterView
 
-                _letterEbtal.txtCaseId.Text = _caseId.ToString
-                _letterEbtal.PicName = _caseId.ToString
-                _letterEbtal.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterEbtal.cmbCorrespondent.Text = ""
-                _letterEbtal.txtSubject.Text = "گواهی ابطال پروانه کسب"
-                _letterEbtal.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند  پروانه کسب با شناسه صنفی " &
+                letter.cmbCorrespondent.Text = ""
+                letter.txtSubject.Text = "گواهی ابطال پروانه کسب"
+                letter.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند  پروانه کسب با شناسه صنفی " &
                     caseData.Barcode & " تاریخ صدور " &
                     caseData.IssueDate & " بنام " & companyText & personTitle & " " & caseData.FirstName & " " & caseData.LastName &
                     " به کد ملی " & caseData.NationalId & partnerText & " در رسته " & caseData.JobName & " با کد شغلی " &
@@ -97,26 +97,26 @@ Partial Public Class CaseView
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " بنا به درخواست صاحب پروانه ابطال و از این اتحادیه تسویه حساب گردید، " &
                     "لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
-                Return _letterEbtal
+                Return letter
             End Function
 
-        Dim _createLetterejare As Func(Of UserControl) =
+        Dim createLeaseLetter As Func(Of UserControl) =
             Function()
-                Dim _letterejare As New LetterView(Nothing)
+                Dim letter As New LetterView(Nothing)
 
-                _letterejare.txtCaseId.Text = _caseId.ToString
-                _letterejare.PicName = _caseId.ToString
-                _letterejare.LetterTemplate = "ejare.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "ejare.doc"
 
-                _letterejare.cmbCorrespondent.Text = "دفاتر اسناد رسمی"
-                _letterejare.txtSubject.Text = "تعهد نامه اجاره نامه عادی"
-                _letterejare.txtContent.Text = "تعهد نامه اجاره نامه عادی " & personTitle & " " & caseData.FirstName & " " & caseData.LastName
-                Return _letterejare
+                letter.cmbCorrespondent.Text = "دفاتر اسناد رسمی"
+                letter.txtSubject.Text = "تعهد نامه اجاره نامه عادی"
+                letter.txtContent.Text = "تعهد نامه اجاره نامه عادی " & personTitle & " " & caseData.FirstName & " " & caseData.LastName
+                Return letter
             End Function
 
         ' Keyed by cmbLetterTemp's values. A factory runs when its tab is opened, so the letter
         ' reads caseData and _caseId as they are at that moment.
-        Return New Dictionary(Of String, Func(Of UserControl)) From {{"EjarehNameh", _createLetterejare}, {"AhkamTejarat", _createLetterMother}, {"Egdam", _createLetterHokm}, {"Esalat", _createLetterAsalat}, {"Canceled", _createLetterEbtal}}
+        Return New Dictionary(Of String, Func(Of UserControl)) From {{"EjarehNameh", createLeaseLetter}, {"AhkamTejarat", createExamIntroLetter}, {"Egdam", createInProgressLetter}, {"Esalat", createAuthenticityLetter}, {"Canceled", createCancellationLetter}}
     End Function
 
 #End Region
