@@ -212,7 +212,7 @@ Partial Public Class CaseView
         Dim description = cmbDescription.Text
         Dim fullName = caseData.FirstName + " " + caseData.LastName
         ' _LedgerId is Nothing for a new entry once CloseOverlay has run. It holds the row's id
-        ' when an existing row was opened through OpenSelectedLedGer.
+        ' when an existing row was opened through OpenSelectedLedger.
         Dim ledgerId = _LedgerId
         Dim caseId = _caseId
         Dim updatedBy = AppSession.UserId.ToString()
@@ -378,12 +378,12 @@ Partial Public Class CaseView
     End Sub
 
     Private Sub lstCaseLedger_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles lstCaseLedger.MouseDoubleClick
-        OpenSelectedLedGer()
+        OpenSelectedLedger()
     End Sub
 
     Private Sub lstCaseLedger_KeyDown(sender As Object, e As KeyEventArgs) Handles lstCaseLedger.KeyDown
         If e.Key = Key.Enter Then
-            OpenSelectedLedGer()
+            OpenSelectedLedger()
         End If
     End Sub
 
@@ -517,7 +517,7 @@ Handles txtBirthDate.TextChanged, txtActionDate.TextChanged, txtIssueDate.TextCh
 
     End Sub
 
-    Private Sub OpenSelectedLedGer()
+    Private Sub OpenSelectedLedger()
 
         Try
 
