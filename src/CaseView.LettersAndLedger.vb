@@ -217,8 +217,8 @@ Partial Public Class CaseView
 
 #Region "Person Processing"
 
-    Private Sub ShowLetterView(ByVal letterCaseId As Integer)
-        ShellView.RequestOpenTab("نامه :" & letterCaseId.ToString(), Function() New LetterView(letterCaseId), "Letter_" & letterCaseId)
+    Private Sub ShowLetterView(ByVal letterId As Integer)
+        ShellView.RequestOpenTab("نامه :" & letterId.ToString(), Function() New LetterView(letterId), "Letter_" & letterId)
     End Sub
 
     ''' <summary>
@@ -234,8 +234,8 @@ Partial Public Class CaseView
     ''' <summary>
     ''' The tab title and key both carry the case ID, so each case gets its own statement tab.
     ''' </summary>
-    Private Sub ShowReportView(px As System.Windows.Documents.FlowDocument)
-        ShellView.RequestOpenTab(" صورتحساب" & _caseId, Function() New ReportView(px), "report1_" & _caseId)
+    Private Sub ShowReportView(document As System.Windows.Documents.FlowDocument)
+        ShellView.RequestOpenTab(" صورتحساب" & _caseId, Function() New ReportView(document), "report1_" & _caseId)
     End Sub
 
 #End Region
