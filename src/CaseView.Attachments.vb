@@ -8,10 +8,10 @@ Partial Public Class CaseView
 #Region " Fields "
     ''' <summary>
     ''' The gallery file and card a menu item acts on; the card's menu sets them before calling
-    ''' deleteMadrekFile_Click or btnSaveImageFromLeadGallery_Click.
+    ''' deleteMadrekFile_Click or saveMadrekFile_Click.
     ''' </summary>
     Private madrekImageFile As String
-    Private MadrekImage As Border
+    Private madrekCard As Border
 
 #End Region
 
@@ -40,7 +40,7 @@ Partial Public Class CaseView
                     Dim res = CoreData.DeleteFile("madarek\" + madrekImageFile)
                     Dispatcher.BeginInvoke(
                     Sub()
-                        If res Then wrapGallery.Children.Remove(MadrekImage)
+                        If res Then wrapGallery.Children.Remove(madrekCard)
                     End Sub)
                 Catch ex As Exception
                     Dispatcher.BeginInvoke(
@@ -52,7 +52,7 @@ Partial Public Class CaseView
         End If
     End Sub
 
-    Private Sub btnSaveImageFromLeadGallery_Click(ByVal sender As System.Object,
+    Private Sub saveMadrekFile_Click(ByVal sender As System.Object,
                                                   ByVal e As System.Windows.RoutedEventArgs)
 
         e.Handled = True

@@ -340,14 +340,14 @@ Partial Public Class CaseView
 
             AddHandler saveAsItem.Click, Sub(s, e)
                                              madrekImageFile = filename
-                                             btnSaveImageFromLeadGallery_Click(s, e)
+                                             saveMadrekFile_Click(s, e)
                                          End Sub
 
             AddHandler deleteItem.Click, Sub(s, e)
                                              ' deleteMadrekFile_Click asks first, and removes this
                                              ' card once the file is deleted.
                                              madrekImageFile = filename
-                                             MadrekImage = card
+                                             madrekCard = card
                                              deleteMadrekFile_Click(s, e)
                                          End Sub
 
