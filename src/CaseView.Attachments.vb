@@ -103,10 +103,10 @@ Partial Public Class CaseView
     End Sub
 
     ''' <summary>
-    ''' imageFilePath is compared with ".pdf", so callers pass the bare lowercase extension. ".PDF"
+    ''' extension is compared with ".pdf", so callers pass the bare lowercase extension. ".PDF"
     ''' or a full path falls through to the image viewer.
     ''' </summary>
-    Private Sub openAttachment(ByVal imageFilePath As String,
+    Private Sub openAttachment(ByVal extension As String,
                                ByVal attachment As LedgerAttachment)
         System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
@@ -119,7 +119,7 @@ Partial Public Class CaseView
                                      "",
                                      MessageBoxButton.OK,
                                      MessageBoxImage.Error)
-                ElseIf imageFilePath = ".pdf" Then
+                ElseIf extension = ".pdf" Then
                     ' The temp copy keeps the attachment's own file name, so opening the same
                     ' attachment again overwrites the earlier copy, or shows why it could not.
                     Dim path = IO.Path.Combine(IO.Path.GetTempPath(),
