@@ -55,11 +55,11 @@ Partial Public Class CaseView
             Sub()
                 Try
                     Dim b As Byte() = IO.File.ReadAllBytes(madrekImagePath)
-                    Dim ex = IO.Path.GetExtension(madrekImagePath)
+                    Dim extension = IO.Path.GetExtension(madrekImagePath)
                     ' The stored name is the case id plus the original extension. For example,
                     ' case 1234 and "scan.PDF" give "1234.PDF"; with overwrite False, SaveFile
                     ' numbers a second upload with the same extension ("1234-1.PDF").
-                    Dim filename = _caseId.GetValueOrDefault.ToString + ex
+                    Dim filename = _caseId.GetValueOrDefault.ToString + extension
                     Dim res = CoreData.SaveFile("madarek",
                                                 filename,
                                                 b,
