@@ -223,10 +223,10 @@ Partial Public Class CaseView
 
         ' When this returns Nothing, the whole card is skipped, so that file does not appear in
         ' the gallery at all.
-        Dim imagePath = ImageExtensions.ToBitmapImage(imageData, 0, 0)
+        Dim bitmap = ImageExtensions.ToBitmapImage(imageData, 0, 0)
 
         ' تصویر - فقط اگر مسیر عکس درست باشه
-        If imagePath IsNot Nothing Then
+        If bitmap IsNot Nothing Then
 
             ' Uniform keeps the aspect ratio inside the 140×100 grid. A 400×200 scan scales by
             ' min(140/400, 100/200) = 0.35 and shows at 140×70.
@@ -234,7 +234,7 @@ Partial Public Class CaseView
                 .Stretch = Stretch.Uniform,
                 .HorizontalAlignment = HorizontalAlignment.Center,
                 .VerticalAlignment = VerticalAlignment.Center,
-                .Source = imagePath,
+                .Source = bitmap,
                 .Tag = filename}
 
             imageGrid.Children.Add(img)
