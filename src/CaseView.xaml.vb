@@ -265,8 +265,7 @@ Partial Public Class CaseView
             ' The menu icon marks its button-up as handled, so this only runs for clicks elsewhere
             ' on the card.
             AddHandler card.MouseLeftButtonUp, Sub(s, e)
-                                                   Dim selectedFileName = filename
-                                                   ShowFullImage(selectedFileName)
+                                                   ShowFullImage(filename)
                                                End Sub
 
             ' Each card gets its own menu. It is not set as card.ContextMenu, so a right-click
