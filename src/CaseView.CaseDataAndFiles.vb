@@ -268,7 +268,7 @@ Partial Public Class CaseView
 	''' After a successful save, the item fields are cleared but the entry date is kept for the next
 	''' entry; OnSaveFailure clears the date as well.
 	''' </summary>
-	Private Sub saveLedger()
+	Private Sub OnSaveSuccess()
 		_LedgerId = Nothing
 		cmbDescription.Text = ""
 		txtamount.Text = ""
