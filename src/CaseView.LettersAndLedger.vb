@@ -129,7 +129,7 @@ Partial Public Class CaseView
         _lastTask = Task.Run(
             Sub()
                 Try
-                    Dim _ledgerDto As New LedgerDto With {
+                    Dim entry As New LedgerDto With {
                         .LedgerId = ledgerId,
                         .CaseId = caseId,
                         .FullName = fullName,
@@ -140,7 +140,7 @@ Partial Public Class CaseView
                         .UserName = userName}
                     ' CoreData.SaveLedger returns the debt balance after the save. The dispatcher
                     ' callback stores this save's own balance in the field.
-                    Dim balance = CoreData.SaveLedger(_ledgerDto)
+                    Dim balance = CoreData.SaveLedger(entry)
 
                     ' WPF controls may only be touched on the UI thread, so all form updates are
                     ' posted through the Dispatcher.
