@@ -223,10 +223,10 @@ Partial Public Class CaseView
 
         ' When this returns Nothing, the whole card is skipped, so that file does not appear in
         ' the gallery at all.
-        Dim imagePath = ImageExtensions.ToBitmapImage(imageData, 0, 0)
+        Dim bitmap = ImageExtensions.ToBitmapImage(imageData, 0, 0)
 
         ' تصویر - فقط اگر مسیر عکس درست باشه
-        If imagePath IsNot Nothing Then
+        If bitmap IsNot Nothing Then
 
             ' Uniform keeps the aspect ratio inside the 140×100 grid. A 400×200 scan scales by
             ' min(140/400, 100/200) = 0.35 and shows at 140×70.
@@ -234,7 +234,7 @@ Partial Public Class CaseView
                 .Stretch = Stretch.Uniform,
                 .HorizontalAlignment = HorizontalAlignment.Center,
                 .VerticalAlignment = VerticalAlignment.Center,
-                .Source = imagePath,
+                .Source = bitmap,
                 .Tag = filename}
 
             imageGrid.Children.Add(img)
@@ -265,8 +265,7 @@ Partial Public Class CaseView
             ' The menu icon marks its button-up as handled, so this only runs for clicks elsewhere
             ' on the card.
             AddHandler card.MouseLeftButtonUp, Sub(s, e)
-                                                   Dim selectedFileName = filename
-                                                   ShowFullImage(selectedFileName)
+                                                   ShowFullImage(filename)
                                                End Sub
 
             ' Each card gets its own menu. It is not set as card.ContextMenu, so a right-click
@@ -340,14 +339,14 @@ Partial Public Class CaseView
 
             AddHandler saveAsItem.Click, Sub(s, e)
                                              madrekImageFile = filename
-                                             btnSaveImageFromLeadGallery_Click(s, e)
+                                             saveMadrekFile_Click(s, e)
                                          End Sub
 
             AddHandler deleteItem.Click, Sub(s, e)
                                              ' deleteMadrekFile_Click asks first, and removes this
                                              ' card once the file is deleted.
                                              madrekImageFile = filename
-                                             MadrekImage = card
+                                             madrekCard = card
                                              deleteMadrekFile_Click(s, e)
                                          End Sub
 

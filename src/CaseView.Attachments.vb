@@ -8,10 +8,10 @@ Partial Public Class CaseView
 #Region " Fields "
     ''' <summary>
     ''' The gallery file and card a menu item acts on; the card's menu sets them before calling
-    ''' deleteMadrekFile_Click or btnSaveImageFromLeadGallery_Click.
+    ''' deleteMadrekFile_Click or saveMadrekFile_Click.
     ''' </summary>
     Private madrekImageFile As String
-    Private MadrekImage As Border
+    Private madrekCard As Border
 
 #End Region
 
@@ -40,7 +40,7 @@ Partial Public Class CaseView
                     Dim res = CoreData.DeleteFile("madarek\" + madrekImageFile)
                     Dispatcher.BeginInvoke(
                     Sub()
-                        If res Then wrapGallery.Children.Remove(MadrekImage)
+                        If res Then wrapGallery.Children.Remove(madrekCard)
                     End Sub)
                 Catch ex As Exception
                     Dispatcher.BeginInvoke(
@@ -52,7 +52,7 @@ Partial Public Class CaseView
         End If
     End Sub
 
-    Private Sub btnSaveImageFromLeadGallery_Click(ByVal sender As System.Object,
+    Private Sub saveMadrekFile_Click(ByVal sender As System.Object,
                                                   ByVal e As System.Windows.RoutedEventArgs)
 
         e.Handled = True
@@ -103,10 +103,10 @@ Partial Public Class CaseView
     End Sub
 
     ''' <summary>
-    ''' imageFilePath is compared with ".pdf", so callers pass the bare lowercase extension. ".PDF"
+    ''' extension is compared with ".pdf", so callers pass the bare lowercase extension. ".PDF"
     ''' or a full path falls through to the image viewer.
     ''' </summary>
-    Private Sub openAttachment(ByVal imageFilePath As String,
+    Private Sub openAttachment(ByVal extension As String,
                                ByVal attachment As LedgerAttachment)
         System.Threading.ThreadPool.QueueUserWorkItem(
         Sub()
@@ -119,7 +119,7 @@ Partial Public Class CaseView
                                      "",
                                      MessageBoxButton.OK,
                                      MessageBoxImage.Error)
-                ElseIf imageFilePath = ".pdf" Then
+                ElseIf extension = ".pdf" Then
                     ' The temp copy keeps the attachment's own file name, so opening the same
                     ' attachment again overwrites the earlier copy, or shows why it could not.
                     Dim path = IO.Path.Combine(IO.Path.GetTempPath(),

@@ -5,26 +5,25 @@ Partial Public Class CaseView
     Inherits UserControl
 
 #Region "Letters Processing"
-    Private Function GetCaseLetters(ByVal ejrointro2 As String, ByVal introRahandaz2 As String, ByVal _LetteringGender As String, ByVal _forwhom As String) As Dictionary(Of String, Func(Of UserControl))
+    Private Function GetCaseLetters(ByVal personTitle As String, ByVal companyText As String, ByVal partnerText As String, ByVal licenseTitle As String) As Dictionary(Of String, Func(Of UserControl))
 
         ' Every factory below captures these values. VB's & treats a Nothing string as empty, so a
         ' missing caseData field leaves a gap in the text rather than throwing.
-        Dim _introText As String = ejrointro2
 
         ' The case id reaches this letter through txtCaseId and PicName, not through the
         ' constructor, which is given Nothing.
-        Dim _createLetterMother As Func(Of UserControl) =
+        Dim createExamIntroLetter As Func(Of UserControl) =
             Function()
-                Dim _letterMother As New LetterView(Nothing)
+                Dim letter As New LetterView(Nothing)
 
-                _letterMother.txtCaseId.Text = _caseId.ToString
-                _letterMother.PicName = _caseId.ToString
-                _letterMother.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterMother.cmbCorrespondent.Text = "مدیریت محترم آموزش و آزمون اتاق اصناف"
-                _letterMother.txtSubject.Text = "معرفی"
-                _letterMother.txtContent.Text =
-                        "احتراما بدینوسیله " & _introText & " " & caseData.FirstName & " " & caseData.LastName & " فرزند " &
+                letter.cmbCorrespondent.Text = "مدیریت محترم آموزش و آزمون اتاق اصناف"
+                letter.txtSubject.Text = "معرفی"
+                letter.txtContent.Text =
+                        "احتراما بدینوسیله " & personTitle & " " & caseData.FirstName & " " & caseData.LastName & " فرزند " &
                         caseData.FatherName &
                         " به شماره شناسنامه " & caseData.Ssn & " صادره از " & caseData.BirthPlace & " متولد " &
                         caseData.BirthDate &
@@ -34,90 +33,90 @@ Partial Public Class CaseView
                         "فیش واریزی به مبلغ 9000000 ریال به شماره حساب 1234567890123 بانک ملی " & vbNewLine &
                         "زمان و مکان : " & vbNewLine &
                         "روزهای شنبه تا سه شنبه از ساعت 13 خیابان نمونه ساختمان شماره 1"
-                Return _letterMother
+                Return letter
             End Function
 
-        Dim _createLetterHokm As Func(Of UserControl) =
+        Dim createInProgressLetter As Func(Of UserControl) =
             Function()
-                Dim _letterHokm As New LetterView
+                Dim letter As New LetterView
 
-                _letterHokm.txtCaseId.Text = _caseId.ToString
-                _letterHokm.PicName = _caseId.ToString
-                _letterHokm.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterHokm.cmbCorrespondent.Text = ""
-                _letterHokm.txtSubject.Text = "گواهی در دست اقدام"
-                ' No separator is placed between introRahandaz2 and _introText, or before
-                ' _LetteringGender. Any spacing has to come with those arguments.
-                _letterHokm.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & introRahandaz2 & _introText &
+                letter.cmbCorrespondent.Text = ""
+                letter.txtSubject.Text = "گواهی در دست اقدام"
+                ' No separator is placed between companyText and personTitle, or before
+                ' partnerText. Any spacing has to come with those arguments.
+                letter.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند " & companyText & personTitle &
                     " " &
-                    caseData.FirstName & " " & caseData.LastName & " به کد ملی " & caseData.NationalId & _LetteringGender &
-                    " متقاضی اخذ/تمدید پروانه کسب " & _forwhom & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.FirstName & " " & caseData.LastName & " به کد ملی " & caseData.NationalId & partnerText &
+                    " متقاضی اخذ/تمدید پروانه کسب " & licenseTitle & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " می باشند که درخواست ایشان در سامانه در دست اقدام می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد." &
                     "شایان ذکر است مدت اعتبار این گواهی یک ماه می باشد."
-                Return _letterHokm
+                Return letter
             End Function
 
-        Dim _createLetterAsalat As Func(Of UserControl) =
+        Dim createAuthenticityLetter As Func(Of UserControl) =
             Function()
-                Dim _letterAsalat As New LetterView
+                Dim letter As New LetterView
 
-                _letterAsalat.txtCaseId.Text = _caseId.ToString
-                _letterAsalat.PicName = _caseId.ToString
-                _letterAsalat.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterAsalat.cmbCorrespondent.Text = ""
-                _letterAsalat.txtSubject.Text = "گواهی اصالت پروانه کسب"
-                _letterAsalat.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند اصالت پروانه کسب با شناسه صنفی " &
+                letter.cmbCorrespondent.Text = ""
+                letter.txtSubject.Text = "گواهی اصالت پروانه کسب"
+                letter.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند اصالت پروانه کسب با شناسه صنفی " &
                     caseData.Barcode & " تاریخ صدور " &
-                    caseData.IssueDate & " بنام " & introRahandaz2 & _introText & " " & caseData.FirstName & " " & caseData.LastName &
-                    " به کد ملی " & caseData.NationalId & _LetteringGender & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.IssueDate & " بنام " & companyText & personTitle & " " & caseData.FirstName & " " & caseData.LastName &
+                    " به کد ملی " & caseData.NationalId & partnerText & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " مورد تایید این اتحادیه می باشد لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
-                Return _letterAsalat
+                Return letter
             End Function
 
-        Dim _createLetterEbtal As Func(Of UserControl) =
+        Dim createCancellationLetter As Func(Of UserControl) =
             Function()
-                Dim _letterEbtal As New LetterView
+                Dim letter As New LetterView
 
-                _letterEbtal.txtCaseId.Text = _caseId.ToString
-                _letterEbtal.PicName = _caseId.ToString
-                _letterEbtal.LetterTemplate = "a5.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "a5.doc"
 
-                _letterEbtal.cmbCorrespondent.Text = ""
-                _letterEbtal.txtSubject.Text = "گواهی ابطال پروانه کسب"
-                _letterEbtal.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند  پروانه کسب با شناسه صنفی " &
+                letter.cmbCorrespondent.Text = ""
+                letter.txtSubject.Text = "گواهی ابطال پروانه کسب"
+                letter.txtContent.Text = "احتراما بدینوسیله به استحضار می رساند  پروانه کسب با شناسه صنفی " &
                     caseData.Barcode & " تاریخ صدور " &
-                    caseData.IssueDate & " بنام " & introRahandaz2 & _introText & " " & caseData.FirstName & " " & caseData.LastName &
-                    " به کد ملی " & caseData.NationalId & _LetteringGender & " در رسته " & caseData.JobName & " با کد شغلی " &
+                    caseData.IssueDate & " بنام " & companyText & personTitle & " " & caseData.FirstName & " " & caseData.LastName &
+                    " به کد ملی " & caseData.NationalId & partnerText & " در رسته " & caseData.JobName & " با کد شغلی " &
                     caseData.JobCode & " برای واحد صنفی به آدرس " & caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo &
                     "  پلاک ثبتی " & caseData.SabtNo & " به کدپستی " & caseData.PostalCode &
                     " بنا به درخواست صاحب پروانه ابطال و از این اتحادیه تسویه حساب گردید، " &
                     "لذا این گواهی بنا به درخواست نامبرده صادر گردیده و ارزش دیگری ندارد."
-                Return _letterEbtal
+                Return letter
             End Function
 
-        Dim _createLetterejare As Func(Of UserControl) =
+        Dim createLeaseLetter As Func(Of UserControl) =
             Function()
-                Dim _letterejare As New LetterView(Nothing)
+                Dim letter As New LetterView(Nothing)
 
-                _letterejare.txtCaseId.Text = _caseId.ToString
-                _letterejare.PicName = _caseId.ToString
-                _letterejare.LetterTemplate = "ejare.doc"
+                letter.txtCaseId.Text = _caseId.ToString
+                letter.PicName = _caseId.ToString
+                letter.LetterTemplate = "ejare.doc"
 
-                _letterejare.cmbCorrespondent.Text = "دفاتر اسناد رسمی"
-                _letterejare.txtSubject.Text = "تعهد نامه اجاره نامه عادی"
-                _letterejare.txtContent.Text = "تعهد نامه اجاره نامه عادی " & _introText & " " & caseData.FirstName & " " & caseData.LastName
-                Return _letterejare
+                letter.cmbCorrespondent.Text = "دفاتر اسناد رسمی"
+                letter.txtSubject.Text = "تعهد نامه اجاره نامه عادی"
+                letter.txtContent.Text = "تعهد نامه اجاره نامه عادی " & personTitle & " " & caseData.FirstName & " " & caseData.LastName
+                Return letter
             End Function
 
         ' Keyed by cmbLetterTemp's values. A factory runs when its tab is opened, so the letter
         ' reads caseData and _caseId as they are at that moment.
-        Return New Dictionary(Of String, Func(Of UserControl)) From {{"EjarehNameh", _createLetterejare}, {"AhkamTejarat", _createLetterMother}, {"Egdam", _createLetterHokm}, {"Esalat", _createLetterAsalat}, {"Canceled", _createLetterEbtal}}
+        Return New Dictionary(Of String, Func(Of UserControl)) From {{"EjarehNameh", createLeaseLetter}, {"AhkamTejarat", createExamIntroLetter}, {"Egdam", createInProgressLetter}, {"Esalat", createAuthenticityLetter}, {"Canceled", createCancellationLetter}}
     End Function
 
 #End Region
@@ -130,7 +129,7 @@ Partial Public Class CaseView
         _lastTask = Task.Run(
             Sub()
                 Try
-                    Dim _ledgerDto As New LedgerDto With {
+                    Dim entry As New LedgerDto With {
                         .LedgerId = ledgerId,
                         .CaseId = caseId,
                         .FullName = fullName,
@@ -141,7 +140,7 @@ Partial Public Class CaseView
                         .UserName = userName}
                     ' CoreData.SaveLedger returns the debt balance after the save. The dispatcher
                     ' callback stores this save's own balance in the field.
-                    Dim balance = CoreData.SaveLedger(_ledgerDto)
+                    Dim balance = CoreData.SaveLedger(entry)
 
                     ' WPF controls may only be touched on the UI thread, so all form updates are
                     ' posted through the Dispatcher.
@@ -218,8 +217,8 @@ Partial Public Class CaseView
 
 #Region "Person Processing"
 
-    Private Sub ShowLetterView(ByVal letterCaseId As Integer)
-        ShellView.RequestOpenTab("نامه :" & letterCaseId.ToString(), Function() New LetterView(letterCaseId), "Letter_" & letterCaseId)
+    Private Sub ShowLetterView(ByVal letterId As Integer)
+        ShellView.RequestOpenTab("نامه :" & letterId.ToString(), Function() New LetterView(letterId), "Letter_" & letterId)
     End Sub
 
     ''' <summary>
@@ -235,8 +234,8 @@ Partial Public Class CaseView
     ''' <summary>
     ''' The tab title and key both carry the case ID, so each case gets its own statement tab.
     ''' </summary>
-    Private Sub ShowReportView(px As System.Windows.Documents.FlowDocument)
-        ShellView.RequestOpenTab(" صورتحساب" & _caseId, Function() New ReportView(px), "report1_" & _caseId)
+    Private Sub ShowReportView(document As System.Windows.Documents.FlowDocument)
+        ShellView.RequestOpenTab(" صورتحساب" & _caseId, Function() New ReportView(document), "report1_" & _caseId)
     End Sub
 
 #End Region
