@@ -274,9 +274,9 @@ Public Class SearchLetterView
         Try
             ' Null entries are dropped before counting, so the array has no blank rows. If every
             ' entry is null, the method exits without a message.
-            Dim displist = list.Where(Function(x) x IsNot Nothing).ToList()
+            Dim letters = list.Where(Function(x) x IsNot Nothing).ToList()
 
-            If displist.Count = 0 Then Exit Sub
+            If letters.Count = 0 Then Exit Sub
 
             Dim ignoreList As New List(Of String)
             ignoreList.Add("LetterType")
@@ -285,19 +285,19 @@ Public Class SearchLetterView
             ignoreList.Add("PicName")
 
             ' Columns follow the order GetProperties returns, minus the ignored names.
-            Dim Datas = GetType(LetterDto).GetProperties().Where(Function(p) Not ignoreList.Contains(p.Name)).ToArray()
-            Dim PropCount = displist.Count
-            Dim PropInfoCount = Datas.Length
+            Dim properties = GetType(LetterDto).GetProperties().Where(Function(p) Not ignoreList.Contains(p.Name)).ToArray()
+            Dim letterCount = letters.Count
+            Dim PropInfoCount = properties.Length
 
-            ' VB array bounds are upper limits, so this holds PropCount + 1 rows and PropInfoCount
-            ' columns. Row 0 is the header, and rows 1..PropCount are letters. Example: 3 letters
+            ' VB array bounds are upper limits, so this holds letterCount + 1 rows and PropInfoCount
+            ' columns. Row 0 is the header, and rows 1..letterCount are letters. Example: 3 letters
             ' and 5 columns give a 4 x 5 array, matching the range A1:E4.
-            Dim datavalues(PropCount, PropInfoCount - 1) As Object
+            Dim datavalues(letterCount, PropInfoCount - 1) As Object
 
             Dim propName As String
             Dim attr As DisplayNameFaAttribute
             For i As Integer = 0 To PropInfoCount - 1
-                Dim propInfo As PropertyInfo = Datas(i)
+                Dim propInfo As PropertyInfo = properties(i)
                 propName = propInfo.Name
                 ' The header uses the DisplayNameFa name when it is present and non-empty,
                 ' otherwise the property name.
@@ -309,9 +309,9 @@ Public Class SearchLetterView
             Next
 
             Dim obj As Object
-            For i As Integer = 0 To PropCount - 1
+            For i As Integer = 0 To letterCount - 1
                 For Index = 0 To PropInfoCount - 1
-                    obj = Datas(Index).GetValue(displist(i), Nothing)
+                    obj = properties(Index).GetValue(letters(i), Nothing)
                     ' Every cell is a string. Null values become empty text.
                     datavalues(i + 1, Index) = If(obj IsNot Nothing, obj.ToString(), "")
                 Next
@@ -324,14 +324,14 @@ Public Class SearchLetterView
             Dim objApp = CreateObject("Excel.Application")
 
             Dim objBook = objApp.Workbooks.Add()
-            Dim objSheets = objBook.Worksheets(1)
-            objSheets.DisplayRightToLeft = True
+            Dim objSheet = objBook.Worksheets(1)
+            objSheet.DisplayRightToLeft = True
 
-            Dim startRange = objSheets.Range("A1")
+            Dim startRange = objSheet.Range("A1")
             ' Cells is 1-based, and the extra row is the header, so the range exactly matches the
             ' datavalues array.
-            Dim endRange = objSheets.Cells(PropCount + 1, PropInfoCount)
-            Dim targetRange = objSheets.Range(startRange, endRange)
+            Dim endRange = objSheet.Cells(letterCount + 1, PropInfoCount)
+            Dim targetRange = objSheet.Range(startRange, endRange)
 
             ' The text format has to be set before Value2 is written, so Excel stores strings like
             ' 1234/56/78 as text and does not convert them to dates or numbers.
@@ -343,7 +343,7 @@ Public Class SearchLetterView
             Catch ex As Exception
                 Logger.Log("Excel RowHeight Error : ", ex)
             End Try
-            objSheets.Columns.AutoFit()
+            objSheet.Columns.AutoFit()
 
             ' Excel is shown only after filling. The workbook is left open and unsaved for the
             ' user.
