@@ -231,7 +231,7 @@ End Sub)
     End Sub
 
     '-- Add Image --
-    Private Sub AddImageToGallery2(ByVal imageData As Byte(), ByVal file As String)
+    Private Sub AddRemovableImageToGallery(ByVal imageData As Byte(), ByVal file As String)
         ' Extract filename from full path
         Dim fileName As String = System.IO.Path.GetFileName(file)
 
