@@ -836,10 +836,10 @@ End Sub)
             Sub()
                 Try
                     Dim bytes As Byte() = File.ReadAllBytes(fileName)
-                    Dim exp As String = IO.Path.GetExtension(fileName)
+                    Dim ext As String = IO.Path.GetExtension(fileName)
                     ' The stored name is the letter id plus the picked file's extension, case
                     ' kept. For example, letter 42 and "scan.PNG" give "42.PNG".
-                    Dim LetterFileName As String = _LetterId.GetValueOrDefault().ToString() & exp
+                    Dim LetterFileName As String = _LetterId.GetValueOrDefault().ToString() & ext
 
                     ' An empty or Nothing result from SaveFile is treated as a failed save.
                     If (String.IsNullOrEmpty(CoreData.SaveFile("docs", LetterFileName, bytes, False))) Then
@@ -1119,11 +1119,11 @@ End Sub)
                     Dim sb As New System.Text.StringBuilder()
                     sb.Append(" با مشارکت ")
                     For p = 0 To cs.Partners.Count - 1
-                        Dim ptr = cs.Partners(p)
+                        Dim partner = cs.Partners(p)
                         ' Trim drops the space when either the first or the last name is empty.
-                        Dim ptrName = String.Format("{0} {1}", ptr.FirstName, ptr.LastName).Trim()
+                        Dim partnerName = String.Format("{0} {1}", partner.FirstName, partner.LastName).Trim()
                         sb.AppendFormat("{0} {1} به کد ملی {2}",
-                        FixInput.Gender2(ptr.Gender), ptrName, ptr.NationalId)
+                        FixInput.Gender2(partner.Gender), partnerName, partner.NationalId)
                         ' This builds a list of the form "A، B و C". Every partner but the last
                         ' two is followed by a comma, the second-to-last by " و ", and the last by
                         ' nothing. One partner gets no separator.
