@@ -121,12 +121,12 @@ Partial Public Class ScanView
             End Using
             Dim orgWidth As Integer = source.PixelWidth
 
-            Dim scalePercent As Double = sldScale.Value / 100.0
+            Dim scaleFactor As Double = sldScale.Value / 100.0
             ' Example: a 2480 px wide image at scale 50 gives 1240 px. At 200 it gives 4960
             ' px.
-            Dim newWidth As Integer = CInt(orgWidth * scalePercent)
+            Dim newWidth As Integer = CInt(orgWidth * scaleFactor)
             Dim imgService As New ImageService()
-            Dim compressedFile As Byte() =
+            Dim compressedBytes As Byte() =
                 imgService.Resize(originalBytes, newWidth, 0, AppConfig.ScanQuality)
             Dim prefix As String = "Scan"
             ' The name has one-second resolution, so two saves within the same second propose
@@ -146,7 +146,7 @@ Partial Public Class ScanView
             dlg.InitialDirectory = target
             If dlg.ShowDialog() <> True Then Exit Sub
 
-            IO.File.WriteAllBytes(dlg.FileName, compressedFile)
+            IO.File.WriteAllBytes(dlg.FileName, compressedBytes)
 
             ' Scale and quality are persisted only after a successful write, and only when
             ' they differ from stored settings.
