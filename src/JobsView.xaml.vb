@@ -108,10 +108,10 @@ Public Class JobsView
             MessageBox.Show("نوع مجوز انتخاب نشده است", "خطا", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
-        Dim IcIc As Int32
+        Dim isicCode As Int32
         ' Leading and trailing spaces are ignored. For example, " 4711 " parses to 4711.
         ' Non-digits and values beyond the Int32 range are rejected.
-        If Not Int32.TryParse(txtJobCode.Text.Trim(), IcIc) Then
+        If Not Int32.TryParse(txtJobCode.Text.Trim(), isicCode) Then
             MessageBox.Show("کد آیسیک معتبر نیست", "خطا", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
@@ -120,16 +120,16 @@ Public Class JobsView
         Me.btnSaveJob.IsEnabled = False
         Me.btnDeleteJob.IsEnabled = False
         ' The DTO is built here on the UI thread, so the worker never reads controls.
-        Dim selectedItem = New JobDto() With {
+        Dim job = New JobDto() With {
             .JobId = _JobId,
             .JobName = txtJobName.Text,
-            .JobCode = IcIc,
+            .JobCode = isicCode,
             .LicenseType = cmbLicenseType.SelectedValue
         }
         ThreadPool.QueueUserWorkItem(
         Sub()
             Try
-                Dim savedResponse = CoreData.SaveJob(selectedItem)
+                Dim savedResponse = CoreData.SaveJob(job)
                 ' If the response is Nothing, the Catch below reports it as a failed save.
                 If savedResponse.Success Then
                     Me.Dispatcher.BeginInvoke(
