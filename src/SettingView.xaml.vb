@@ -123,7 +123,7 @@ Public Class SettingView
     ''' <summary>
     ''' AppConfig is written before Application.Settings, and Settings.Save runs once at the end.
     ''' </summary>
-    Private Sub BtnSave_Click_1(sender As Object, e As RoutedEventArgs) Handles BtnSave.Click
+    Private Sub BtnSave_Click(sender As Object, e As RoutedEventArgs) Handles BtnSave.Click
         Try
             ' Convert.ToInt32 throws on empty, non-numeric or out-of-range text. It runs first, so
             ' then nothing reaches AppConfig or Application.Settings.
