@@ -138,8 +138,8 @@ Public Class SettingView
             AppConfig.StatementFooterText = txtStatementFooter.Text
 
             Application.Settings.AppMode = AppConfig.AppMode
-            Application.Settings.DataPath = AppConfig.DataPath.ToString
-            Application.Settings.TcpHost = AppConfig.TcpHost.ToString
+            Application.Settings.DataPath = AppConfig.DataPath
+            Application.Settings.TcpHost = AppConfig.TcpHost
             Application.Settings.TcpPort = AppConfig.TcpPort
             Application.Settings.AvatarWidth = AppConfig.AvatarWidth
             Application.Settings.AvatarQuality = AppConfig.AvatarQuality
