@@ -87,14 +87,14 @@ Public Class SearchCaseView
                 Return
             End If
 
-            Dim displayNames As New List(Of String)
-            displayNames.Add("roleType")
-            displayNames.Add("RoleTypeText")
-            displayNames.Add("Partners")
+            Dim excludedNames As New List(Of String)
+            excludedNames.Add("roleType")
+            excludedNames.Add("RoleTypeText")
+            excludedNames.Add("Partners")
 
             ' These three properties are left out of the sheet. Column order follows
             ' GetProperties, whose order .NET does not promise.
-            Dim properties = GetType(CaseDto).GetProperties().Where(Function(p) Not displayNames.Contains(p.Name)).ToArray()
+            Dim properties = GetType(CaseDto).GetProperties().Where(Function(p) Not excludedNames.Contains(p.Name)).ToArray()
 
             totalRows = clist.Count
             totalColumns = properties.Length
