@@ -971,7 +971,7 @@ Public Class SearchCaseView
         ' DebtBalance از TextBox
         Dim debtText As String = txtDebtBalance.Text
         If String.IsNullOrEmpty(debtText) Then
-            req.DebtBalance = CType(Nothing, Integer?)
+            req.DebtBalance = Nothing
         Else
             Dim tryVal As Integer
             ' Its digits are read in any script, as the Persian keyboard types them. A value with no
@@ -979,7 +979,7 @@ Public Class SearchCaseView
             If Integer.TryParse(FixInput.DigitsOnly(debtText), tryVal) Then
                 req.DebtBalance = tryVal
             Else
-                req.DebtBalance = CType(Nothing, Integer?)
+                req.DebtBalance = Nothing
             End If
         End If
 
