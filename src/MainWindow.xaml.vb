@@ -192,7 +192,7 @@ Partial Public Class MainWindow
 
         Return updateInfo
     End Function
-    Private Sub update(ByVal download_url As String)
+    Private Sub Update(ByVal download_url As String)
         Dim newFile = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, AppInfo.AppExeName)
         Dim currentFile = IO.Path.Combine(AppInfo.AppPath, AppInfo.AppFileName & ".exe")
         Dim oldFile = IO.Path.Combine(AppInfo.AppPath, AppInfo.AppFileName & ".old")
