@@ -59,13 +59,13 @@ Class DashboardView
                 End Sub),
             Windows.Threading.DispatcherPriority.Input)
 
-        LodingDashboard()
+        LoadDashboard()
 
     End Sub
     Private Sub DashboardView_Unloaded(sender As Object, e As RoutedEventArgs)
         timer?.Stop()
     End Sub
-    Private Sub LodingDashboard()
+    Private Sub LoadDashboard()
 
         ThreadPool.QueueUserWorkItem(
     Sub()

@@ -45,7 +45,7 @@ Public Class DashboardView1
                 End If
             End Sub, System.Windows.Threading.DispatcherPriority.Input)
 
-        LodingDashboard()
+        LoadDashboard()
 
     End Sub
 
@@ -53,7 +53,7 @@ Public Class DashboardView1
         timer?.Stop()
     End Sub
 
-    Private Sub LodingDashboard()
+    Private Sub LoadDashboard()
         ThreadPool.QueueUserWorkItem(
                         Sub()
                             Dim stats As LicenseStatisticsDto
