@@ -6,7 +6,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Threading
 
-Public Class DashboardView1
+Public Class LegacyDashboardView
     Dim timer As DispatcherTimer
     Dim _dashboardLoaded As Boolean = False
 
