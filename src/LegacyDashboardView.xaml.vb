@@ -57,7 +57,7 @@ Public Class LegacyDashboardView
         ThreadPool.QueueUserWorkItem(
                         Sub()
                             Dim stats As LicenseStatisticsDto
-                            Dim Announcement As String
+                            Dim notification As String
                             Try
                                 stats = CoreData.GetLicenseStatistics
                                 Me.Dispatcher.BeginInvoke(
@@ -107,12 +107,12 @@ Public Class LegacyDashboardView
                             End Try
 
                             Try
-                                Announcement = CoreData.GetNotification
+                                notification = CoreData.GetNotification
                                 Me.Dispatcher.BeginInvoke(
                                     Sub()
-                                        If Not String.IsNullOrEmpty(Announcement) Then
+                                        If Not String.IsNullOrEmpty(notification) Then
                                             pnlNotification.Visibility = Visibility.Visible
-                                            txtNotification.Text = Announcement
+                                            txtNotification.Text = notification
                                         End If
                                     End Sub)
                             Catch ex As System.Exception
