@@ -80,12 +80,12 @@ Public NotInheritable Class StatementReport
         ' This row is left without cells, as a spacer above the member details.
         ReportBuilder.AddRow(table)
 
-        Dim componentInfoRow As TableRow = ReportBuilder.AddRow(table)
+        Dim memberInfoRow As TableRow = ReportBuilder.AddRow(table)
 
-        ReportBuilder.AddCell(componentInfoRow, "نام و نام خانوادگی : " & data.FullName, New CellStyle With {
+        ReportBuilder.AddCell(memberInfoRow, "نام و نام خانوادگی : " & data.FullName, New CellStyle With {
                 .ColumnSpan = 2
             })
-        ReportBuilder.AddCell(componentInfoRow, "تلفن : " & data.Mobile, Nothing)
+        ReportBuilder.AddCell(memberInfoRow, "تلفن : " & data.Mobile, Nothing)
 
 
         ' The address spans the first two columns, so the third column has no cell in this row.
