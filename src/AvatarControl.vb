@@ -164,8 +164,7 @@ Public Class AvatarControl
 
     Private Function ResizeAvatar(bytes As Byte()) As Byte()
         Dim imageService As New ImageService
-        Dim data As Byte() = imageService.Resize(bytes, AppConfig.AvatarWidth, 0, AppConfig.AvatarQuality)
-        Return data
+        Return imageService.Resize(bytes, AppConfig.AvatarWidth, 0, AppConfig.AvatarQuality)
     End Function
 
     Private Sub ShowAvatar(bytes As Byte())
