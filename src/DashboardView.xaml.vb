@@ -42,8 +42,7 @@ Class DashboardView
         txtFullDate.Text = ServerClock.TodayShamsiFull()
 
         AddHandler timer.Tick, Sub()
-                                   Dim now = ServerClock.Now()
-                                   ClockControl1.CurrentTime = now
+                                   ClockControl1.CurrentTime = ServerClock.Now()
                                End Sub
 
         timer.Start()

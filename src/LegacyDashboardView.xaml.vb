@@ -31,8 +31,7 @@ Public Class LegacyDashboardView
         timer.Interval = TimeSpan.FromSeconds(1)
         txtFullDate.Text = ServerClock.TodayShamsiFull
         AddHandler timer.Tick, Sub()
-                                   Dim currentTime = ServerClock.Now()
-                                   ClockControl1.CurrentTime = currentTime
+                                   ClockControl1.CurrentTime = ServerClock.Now()
                                End Sub
         timer.Start()
 
