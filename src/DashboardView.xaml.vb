@@ -42,8 +42,7 @@ Class DashboardView
         txtFullDate.Text = ServerClock.TodayShamsiFull()
 
         AddHandler timer.Tick, Sub()
-                                   Dim now = ServerClock.Now()
-                                   ClockControl1.CurrentTime = now
+                                   ClockControl1.CurrentTime = ServerClock.Now()
                                End Sub
 
         timer.Start()
@@ -59,13 +58,13 @@ Class DashboardView
                 End Sub),
             Windows.Threading.DispatcherPriority.Input)
 
-        LodingDashboard()
+        LoadDashboard()
 
     End Sub
     Private Sub DashboardView_Unloaded(sender As Object, e As RoutedEventArgs)
         timer?.Stop()
     End Sub
-    Private Sub LodingDashboard()
+    Private Sub LoadDashboard()
 
         ThreadPool.QueueUserWorkItem(
     Sub()

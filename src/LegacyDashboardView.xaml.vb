@@ -6,7 +6,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Threading
 
-Public Class DashboardView1
+Public Class LegacyDashboardView
     Dim timer As DispatcherTimer
     Dim _dashboardLoaded As Boolean = False
 
@@ -31,8 +31,7 @@ Public Class DashboardView1
         timer.Interval = TimeSpan.FromSeconds(1)
         txtFullDate.Text = ServerClock.TodayShamsiFull
         AddHandler timer.Tick, Sub()
-                                   Dim currentTime = ServerClock.Now()
-                                   ClockControl1.CurrentTime = currentTime
+                                   ClockControl1.CurrentTime = ServerClock.Now()
                                End Sub
         timer.Start()
 
@@ -45,7 +44,7 @@ Public Class DashboardView1
                 End If
             End Sub, System.Windows.Threading.DispatcherPriority.Input)
 
-        LodingDashboard()
+        LoadDashboard()
 
     End Sub
 
@@ -53,11 +52,11 @@ Public Class DashboardView1
         timer?.Stop()
     End Sub
 
-    Private Sub LodingDashboard()
+    Private Sub LoadDashboard()
         ThreadPool.QueueUserWorkItem(
                         Sub()
                             Dim stats As LicenseStatisticsDto
-                            Dim Announcement As String
+                            Dim notification As String
                             Try
                                 stats = CoreData.GetLicenseStatistics
                                 Me.Dispatcher.BeginInvoke(
@@ -107,12 +106,12 @@ Public Class DashboardView1
                             End Try
 
                             Try
-                                Announcement = CoreData.GetNotification
+                                notification = CoreData.GetNotification
                                 Me.Dispatcher.BeginInvoke(
                                     Sub()
-                                        If Not String.IsNullOrEmpty(Announcement) Then
+                                        If Not String.IsNullOrEmpty(notification) Then
                                             pnlNotification.Visibility = Visibility.Visible
-                                            txtNotification.Text = Announcement
+                                            txtNotification.Text = notification
                                         End If
                                     End Sub)
                             Catch ex As System.Exception
