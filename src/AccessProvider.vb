@@ -1275,7 +1275,7 @@ FROM table1 WHERE 1=1"
                     cmd.Parameters.AddWithValue("", FixInput.Education(data.Education))
                     cmd.Parameters.AddWithValue("", FixInput.Insurance(data.Insurance))
                     cmd.Parameters.AddWithValue("", FixInput.DigitsOnly(data.InsuranceCode))
-                    cmd.Parameters.AddWithValue("", FixInput.Ownershipr(data.Ownershipr))
+                    cmd.Parameters.AddWithValue("", FixInput.Ownership(data.Ownershipr))
                     cmd.Parameters.AddWithValue("", FixInput.NormalizePersianSingleLine(data.WorkAddress))
                     cmd.Parameters.AddWithValue("", FixInput.NormalizePersianSingleLine(data.WorkAddressNo))
                     cmd.Parameters.AddWithValue("", FixInput.DigitsOnly(data.PostalCode))

@@ -31,7 +31,7 @@ Partial Public Class CaseView
         End If
 
         ' Computed once here and passed only to the letters that take it.
-        Dim gender = FixInput.Gender2(caseData.Gender)
+        Dim gender = FixInput.GenderTitle(caseData.Gender)
         Dim licenseType = FixInput.LicenseType(caseData.LicenseType)
         Dim grade = FixInput.Grade(caseData.Grade)
 
@@ -61,7 +61,7 @@ Partial Public Class CaseView
                 Dim name = $"{p.FirstName} {p.LastName}".Trim()
 
                 sb.AppendFormat("{0} {1} به کد ملی {2}",
-                                FixInput.Gender2(p.Gender),
+                                FixInput.GenderTitle(p.Gender),
                                 name,
                                 p.NationalId)
 

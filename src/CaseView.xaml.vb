@@ -42,7 +42,7 @@ Partial Public Class CaseView
         cmbMaritalStatus.ItemsSource = ComboSources.GetMaritalStatus
         cmbEducation.ItemsSource = ComboSources.GetEducation
         cmbInsurance.ItemsSource = ComboSources.GetInsurance
-        cmbOwnershipr.ItemsSource = ComboSources.GetOwnershipr
+        cmbOwnershipr.ItemsSource = ComboSources.GetOwnership
         cmbHoliday.ItemsSource = ComboSources.GetHoliday
         cmbHouseStatus.ItemsSource = ComboSources.GetHouseStatus
         cmbStatus.ItemsSource = ComboSources.GetStatus

@@ -71,7 +71,7 @@ Public Class ComboSources
             New ComboItem() With {.Text = "سازمانهای بیمه ای", .Value = 4}
             }
     End Function
-    Public Shared Function GetOwnershipr() As List(Of ComboItem)
+    Public Shared Function GetOwnership() As List(Of ComboItem)
 
         Return New List(Of ComboItem) From {
             New ComboItem() With {.Text = "استیجاری", .Value = 1},

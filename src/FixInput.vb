@@ -113,7 +113,7 @@ Public Class FixInput
 
     Private Shared Function LabelLists() As List(Of ComboItem)()
         Return {ComboSources.GetGender(), ComboSources.GetEducation(), ComboSources.GetMilitaryStatus(),
-                ComboSources.GetMaritalStatus(), ComboSources.GetInsurance(), ComboSources.GetOwnershipr(),
+                ComboSources.GetMaritalStatus(), ComboSources.GetInsurance(), ComboSources.GetOwnership(),
                 ComboSources.GetHoliday(), ComboSources.GetHouseStatus(), ComboSources.GetStatus(),
                 ComboSources.GetLicenseType(), ComboSources.GetGrade(), ComboSources.GetLegalType(),
                 ComboSources.GetPlateType(), ComboSources.GetFuelType(), ComboSources.GetSubsidyType()}
@@ -149,8 +149,8 @@ Public Class FixInput
         Return Label(ComboSources.GetInsurance(), code)
     End Function
 
-    Public Shared Function Ownershipr(code As Object) As String
-        Return Label(ComboSources.GetOwnershipr(), code)
+    Public Shared Function Ownership(code As Object) As String
+        Return Label(ComboSources.GetOwnership(), code)
     End Function
 
     Public Shared Function Holiday(code As Object) As String
@@ -193,7 +193,7 @@ Public Class FixInput
     ''' The title written before a person's name in letter text: "آقای" for a man (1), "خانم"
     ''' for a woman (2), "" otherwise.
     ''' </summary>
-    Public Shared Function Gender2(code As Object) As String
+    Public Shared Function GenderTitle(code As Object) As String
         Select Case TryGetNullableInteger(code)
             Case 1
                 Return "آقای"

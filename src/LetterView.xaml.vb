@@ -1123,7 +1123,7 @@ End Sub)
                         ' Trim drops the space when either the first or the last name is empty.
                         Dim partnerName = String.Format("{0} {1}", partner.FirstName, partner.LastName).Trim()
                         sb.AppendFormat("{0} {1} به کد ملی {2}",
-                        FixInput.Gender2(partner.Gender), partnerName, partner.NationalId)
+                        FixInput.GenderTitle(partner.Gender), partnerName, partner.NationalId)
                         ' This builds a list of the form "A، B و C". Every partner but the last
                         ' two is followed by a comma, the second-to-last by " و ", and the last by
                         ' nothing. One partner gets no separator.

@@ -308,7 +308,7 @@ Public Class PersonView
         End If
 
         ' personData comes from the last load or save, and caseData from LoadCasePerson or the first save.
-        Dim genderText = FixInput.Gender2(personData.Gender)
+        Dim genderText = FixInput.GenderTitle(personData.Gender)
         Dim licText = FixInput.LicenseType(caseData.LicenseType)
         Dim gradeText = FixInput.Grade(caseData.Grade)
 

@@ -141,7 +141,7 @@ Public Class SearchCaseView
                     End If
 
                     If propInfo.Name = "Ownershipr" Then
-                        value = FixInput.Ownershipr(value)
+                        value = FixInput.Ownership(value)
                     End If
 
                     If propInfo.Name = "FuelType" Then

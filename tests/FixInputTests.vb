@@ -39,7 +39,7 @@ Public Class FixInputTests
             {AddressOf FixInput.MilitaryStatus, ComboSources.GetMilitaryStatus()},
             {AddressOf FixInput.MaritalStatus, ComboSources.GetMaritalStatus()},
             {AddressOf FixInput.Insurance, ComboSources.GetInsurance()},
-            {AddressOf FixInput.Ownershipr, ComboSources.GetOwnershipr()},
+            {AddressOf FixInput.Ownership, ComboSources.GetOwnership()},
             {AddressOf FixInput.Holiday, ComboSources.GetHoliday()},
             {AddressOf FixInput.HouseStatus, ComboSources.GetHouseStatus()},
             {AddressOf FixInput.Status, ComboSources.GetStatus()},
@@ -66,7 +66,7 @@ Public Class FixInputTests
         Assert.Equal("", FixInput.Status(99))
         Assert.Equal("", FixInput.Gender(0))
         Assert.Equal("", FixInput.Gender(Nothing))
-        Assert.Equal("خانم", FixInput.Gender2(2))
+        Assert.Equal("خانم", FixInput.GenderTitle(2))
     End Sub
 
 End Class
