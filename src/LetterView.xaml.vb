@@ -1104,22 +1104,22 @@ End Sub)
             ' Documents.Add creates a new document based on the template, leaving the template
             ' file itself unchanged.
             Dim objDoc = objWord.Documents.add(templatePath)
-            Dim bck = objDoc.Bookmarks
+            Dim bookmarks = objDoc.Bookmarks
 
             ' Access and set the value of each bookmark
             If _template = "tagaza.doc" Then
                 ' The case is looked up from the CaseId held in LetterData, so it is the case from
                 ' the last load or save.
-                Dim cs = CoreData.GetCase(LetterData.CaseId)
-                If cs Is Nothing Then Throw New Exception("اطلاعات پرونده پیدا نشد")
+                Dim caseData = CoreData.GetCase(LetterData.CaseId)
+                If caseData Is Nothing Then Throw New Exception("اطلاعات پرونده پیدا نشد")
 
                 ' Partner info — "تقاضای استفاده از تسهیلات بانکی و مشارکت مدنی با"
                 Dim partnerLine As String = ""
-                If cs IsNot Nothing AndAlso cs.Partners IsNot Nothing AndAlso cs.Partners.Count > 0 Then
+                If caseData IsNot Nothing AndAlso caseData.Partners IsNot Nothing AndAlso caseData.Partners.Count > 0 Then
                     Dim sb As New System.Text.StringBuilder()
                     sb.Append(" با مشارکت ")
-                    For p = 0 To cs.Partners.Count - 1
-                        Dim partner = cs.Partners(p)
+                    For p = 0 To caseData.Partners.Count - 1
+                        Dim partner = caseData.Partners(p)
                         ' Trim drops the space when either the first or the last name is empty.
                         Dim partnerName = String.Format("{0} {1}", partner.FirstName, partner.LastName).Trim()
                         sb.AppendFormat("{0} {1} به کد ملی {2}",
@@ -1127,50 +1127,50 @@ End Sub)
                         ' This builds a list of the form "A، B و C". Every partner but the last
                         ' two is followed by a comma, the second-to-last by " و ", and the last by
                         ' nothing. One partner gets no separator.
-                        If p < cs.Partners.Count - 2 Then
+                        If p < caseData.Partners.Count - 2 Then
                             sb.Append("، ")
-                        ElseIf p = cs.Partners.Count - 2 Then
+                        ElseIf p = caseData.Partners.Count - 2 Then
                             sb.Append(" و ")
                         End If
                     Next
                     partnerLine = sb.ToString()
                 End If
 
-                SetBookmark(bck, "shomare", LetterData.CaseId.ToString())
-                SetBookmark(bck, "date", FixInput.DateForWord(LetterData.LetterDate))
-                SetBookmark(bck, "nam", cs.FirstName & " " & cs.LastName)
-                SetBookmark(bck, "namped", cs.FatherName)
-                SetBookmark(bck, "shenas", cs.Ssn)
-                SetBookmark(bck, "tavalod", FixInput.DateForWord(cs.BirthDate))
-                SetBookmark(bck, "sadere", cs.BirthPlace)
-                SetBookmark(bck, "codemeli", cs.NationalId)
-                SetBookmark(bck, "codeposti", cs.PostalCode)
-                SetBookmark(bck, "namvahed", cs.BrandName)
-                SetBookmark(bck, "advahed", cs.WorkAddress & " پلاک " & cs.WorkAddressNo)
-                SetBookmark(bck, "telvahed", cs.WorkPhone)
-                SetBookmark(bck, "admanzel", cs.HomeAddress & " پلاک " & cs.HomeAddressNo)
-                SetBookmark(bck, "telmanzel", cs.HomePhone)
-                SetBookmark(bck, "raste", cs.JobName)
-                SetBookmark(bck, "tahsil", FixInput.Education(cs.Education))
+                SetBookmark(bookmarks, "shomare", LetterData.CaseId.ToString())
+                SetBookmark(bookmarks, "date", FixInput.DateForWord(LetterData.LetterDate))
+                SetBookmark(bookmarks, "nam", caseData.FirstName & " " & caseData.LastName)
+                SetBookmark(bookmarks, "namped", caseData.FatherName)
+                SetBookmark(bookmarks, "shenas", caseData.Ssn)
+                SetBookmark(bookmarks, "tavalod", FixInput.DateForWord(caseData.BirthDate))
+                SetBookmark(bookmarks, "sadere", caseData.BirthPlace)
+                SetBookmark(bookmarks, "codemeli", caseData.NationalId)
+                SetBookmark(bookmarks, "codeposti", caseData.PostalCode)
+                SetBookmark(bookmarks, "namvahed", caseData.BrandName)
+                SetBookmark(bookmarks, "advahed", caseData.WorkAddress & " پلاک " & caseData.WorkAddressNo)
+                SetBookmark(bookmarks, "telvahed", caseData.WorkPhone)
+                SetBookmark(bookmarks, "admanzel", caseData.HomeAddress & " پلاک " & caseData.HomeAddressNo)
+                SetBookmark(bookmarks, "telmanzel", caseData.HomePhone)
+                SetBookmark(bookmarks, "raste", caseData.JobName)
+                SetBookmark(bookmarks, "tahsil", FixInput.Education(caseData.Education))
                 ' The partner sentence has no bookmark of its own; it is appended after the mobile
                 ' number.
-                SetBookmark(bck, "mobil", cs.Mobile & partnerLine)
-                SetBookmark(bck, "nam2", cs.FirstName & " " & cs.LastName)
-                SetBookmark(bck, "namped2", cs.FatherName)
-                SetBookmark(bck, "shenas2", cs.Ssn)
-                SetBookmark(bck, "sadere2", cs.BirthPlace)
-                SetBookmark(bck, "codemeli2", cs.NationalId)
+                SetBookmark(bookmarks, "mobil", caseData.Mobile & partnerLine)
+                SetBookmark(bookmarks, "nam2", caseData.FirstName & " " & caseData.LastName)
+                SetBookmark(bookmarks, "namped2", caseData.FatherName)
+                SetBookmark(bookmarks, "shenas2", caseData.Ssn)
+                SetBookmark(bookmarks, "sadere2", caseData.BirthPlace)
+                SetBookmark(bookmarks, "codemeli2", caseData.NationalId)
 
             ElseIf _template = "ejare.doc" Then
-                Dim cs = CoreData.GetCase(LetterData.CaseId)
-                If cs Is Nothing Then Throw New Exception("اطلاعات پرونده پیدا نشد")
-                SetBookmark(bck, "nam", cs.FirstName & " " & cs.LastName)
-                SetBookmark(bck, "namped", cs.FatherName)
-                SetBookmark(bck, "shenas", cs.Ssn)
-                SetBookmark(bck, "sadere", cs.BirthPlace)
-                SetBookmark(bck, "codemeli", cs.NationalId)
-                SetBookmark(bck, "admanzel", cs.HomeAddress & " پلاک: " & cs.HomeAddressNo)
-                SetBookmark(bck, "advahed", cs.WorkAddress & " پلاک: " & cs.WorkAddressNo)
+                Dim caseData = CoreData.GetCase(LetterData.CaseId)
+                If caseData Is Nothing Then Throw New Exception("اطلاعات پرونده پیدا نشد")
+                SetBookmark(bookmarks, "nam", caseData.FirstName & " " & caseData.LastName)
+                SetBookmark(bookmarks, "namped", caseData.FatherName)
+                SetBookmark(bookmarks, "shenas", caseData.Ssn)
+                SetBookmark(bookmarks, "sadere", caseData.BirthPlace)
+                SetBookmark(bookmarks, "codemeli", caseData.NationalId)
+                SetBookmark(bookmarks, "admanzel", caseData.HomeAddress & " پلاک: " & caseData.HomeAddressNo)
+                SetBookmark(bookmarks, "advahed", caseData.WorkAddress & " پلاک: " & caseData.WorkAddressNo)
             Else
 
                 ' One fixed temp path is shared by every call. It is deleted first so that a
@@ -1194,35 +1194,35 @@ End Sub)
                     End Try
                 End If
 
-                SetBookmark(bck, "sarbarg", AppSession.UnionTitle)
-                SetBookmark(bck, "shomare", LetterData.RegistryNumber.ToString())
-                SetBookmark(bck, "date", FixInput.DateForWord(LetterData.LetterDate))
-                SetBookmark(bck, "girande", LetterData.Correspondent)
-                SetBookmark(bck, "mozo", LetterData.Subject)
-                SetBookmark(bck, "matn", LetterData.Content)
-                SetBookmark(bck, "etrais", AppSession.UnionManager)
-                SetBookmark(bck, "etaddress", AppSession.UnionAddress)
-                SetBookmark(bck, "ettel", AppSession.UnionPhone)
-                SetBookmark(bck, "etfax", AppSession.UnionFax)
+                SetBookmark(bookmarks, "sarbarg", AppSession.UnionTitle)
+                SetBookmark(bookmarks, "shomare", LetterData.RegistryNumber.ToString())
+                SetBookmark(bookmarks, "date", FixInput.DateForWord(LetterData.LetterDate))
+                SetBookmark(bookmarks, "girande", LetterData.Correspondent)
+                SetBookmark(bookmarks, "mozo", LetterData.Subject)
+                SetBookmark(bookmarks, "matn", LetterData.Content)
+                SetBookmark(bookmarks, "etrais", AppSession.UnionManager)
+                SetBookmark(bookmarks, "etaddress", AppSession.UnionAddress)
+                SetBookmark(bookmarks, "ettel", AppSession.UnionPhone)
+                SetBookmark(bookmarks, "etfax", AppSession.UnionFax)
                 If TglPicture.IsChecked = True Then
-                    SetBookmarkImage(bck, "pic", picPath, 25, 34)
+                    SetBookmarkImage(bookmarks, "pic", picPath, 25, 34)
                 End If
 
                 ' This matches the template choice above: the second set of bookmarks is filled
                 ' only when the two-copy A5 layout is in use, not on A4.
                 If TglDuplicate.IsChecked AndAlso Not TglPaper.IsChecked Then
-                    SetBookmark(bck, "sarbarg1", AppSession.UnionTitle)
-                    SetBookmark(bck, "shomare1", LetterData.RegistryNumber.ToString())
-                    SetBookmark(bck, "date1", FixInput.DateForWord(LetterData.LetterDate))
-                    SetBookmark(bck, "girande1", LetterData.Correspondent)
-                    SetBookmark(bck, "mozo1", LetterData.Subject)
-                    SetBookmark(bck, "matn1", LetterData.Content)
-                    SetBookmark(bck, "etrais1", AppSession.UnionManager)
-                    SetBookmark(bck, "etaddress1", AppSession.UnionAddress)
-                    SetBookmark(bck, "ettel1", AppSession.UnionPhone)
-                    SetBookmark(bck, "etfax1", AppSession.UnionFax)
+                    SetBookmark(bookmarks, "sarbarg1", AppSession.UnionTitle)
+                    SetBookmark(bookmarks, "shomare1", LetterData.RegistryNumber.ToString())
+                    SetBookmark(bookmarks, "date1", FixInput.DateForWord(LetterData.LetterDate))
+                    SetBookmark(bookmarks, "girande1", LetterData.Correspondent)
+                    SetBookmark(bookmarks, "mozo1", LetterData.Subject)
+                    SetBookmark(bookmarks, "matn1", LetterData.Content)
+                    SetBookmark(bookmarks, "etrais1", AppSession.UnionManager)
+                    SetBookmark(bookmarks, "etaddress1", AppSession.UnionAddress)
+                    SetBookmark(bookmarks, "ettel1", AppSession.UnionPhone)
+                    SetBookmark(bookmarks, "etfax1", AppSession.UnionFax)
                     If TglPicture.IsChecked = True Then
-                        SetBookmarkImage(bck, "pic2", picPath, 25, 34)
+                        SetBookmarkImage(bookmarks, "pic2", picPath, 25, 34)
                     End If
                 End If
             End If
