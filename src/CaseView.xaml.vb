@@ -293,7 +293,7 @@ Partial Public Class CaseView
                 .VerticalAlignment = VerticalAlignment.Center}
 
             ' ایجاد Grid برای دایره شفاف
-            Dim iconBorder As New Grid() With {
+            Dim menuButton As New Grid() With {
                 .Width = 20,
                 .Height = 20,
                 .Background = Brushes.Transparent, ' شفاف
@@ -305,25 +305,25 @@ Partial Public Class CaseView
                 .ToolTip = "عملیات فایل"}
 
             ' اضافه کردن Path داخل Grid
-            iconBorder.Children.Add(menuPath)
+            menuButton.Children.Add(menuPath)
             ' The icon is added after the image, so it draws on top and is hit first. Its
             ' transparent background makes the whole 20×20 square clickable, not only the path's
             ' filled pixels.
-            imageGrid.Children.Add(iconBorder)
+            imageGrid.Children.Add(menuButton)
 
             ' افکت هاور
-            AddHandler iconBorder.MouseEnter, Sub(s, e) iconBorder.Opacity = 1
+            AddHandler menuButton.MouseEnter, Sub(s, e) menuButton.Opacity = 1
             ' This restores the starting opacity of 0.75 set on the icon.
-            AddHandler iconBorder.MouseLeave, Sub(s, e) iconBorder.Opacity = 0.75
+            AddHandler menuButton.MouseLeave, Sub(s, e) menuButton.Opacity = 0.75
 
             ' هندلینگ کلیک روی منو
-            AddHandler iconBorder.MouseLeftButtonUp, Sub(s, e)
-                                                         fileMenu.PlacementTarget = iconBorder
+            AddHandler menuButton.MouseLeftButtonUp, Sub(s, e)
+                                                         fileMenu.PlacementTarget = menuButton
                                                          fileMenu.Placement = Primitives.PlacementMode.Bottom
                                                          ' With Bottom placement the menu's left edge lines
                                                          ' up with the icon's left edge. Shifting by half the
                                                          ' icon width, 20 / 2 = 10 pixels, moves it left.
-                                                         fileMenu.HorizontalOffset = -iconBorder.ActualWidth / 2
+                                                         fileMenu.HorizontalOffset = -menuButton.ActualWidth / 2
                                                          fileMenu.VerticalOffset = 0
 
 
