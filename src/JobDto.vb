@@ -12,21 +12,21 @@ Public Class JobDto
                 Case 1
                     Return "تولیدی"
                 Case 2
-                    return "خدمات فنی"
+                    Return "خدمات فنی"
                 Case 3
-                    return "توزیعی"
+                    Return "توزیعی"
                 Case 4
-                    return "خدمات"
+                    Return "خدمات"
                 Case 5
-                    return "سیار"
+                    Return "سیار"
                 Case 6
-                    return "کارت شهری"
+                    Return "کارت شهری"
                 Case 7
-                    return "کارت فنی"
+                    Return "کارت فنی"
                 ' Nothing and any code outside 1 to 7 get this fallback label rather than an
                 ' error.
-                case else
-                    return "نامشخص"
+                Case Else
+                    Return "نامشخص"
             End Select
         End Get
     End Property
